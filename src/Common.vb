@@ -47,11 +47,15 @@ Module Common
     ''' <summary>
     ''' Sleep blocks the calling thread. On the UI thread, the form stops responding for that time.
     ''' </summary>
-    Public Declare Sub Sleep Lib "kernel32" (ByVal dwMilliseconds As Integer)
+    Public Sub Sleep(ByVal dwMilliseconds As Integer)
+        System.Threading.Thread.Sleep(dwMilliseconds)
+    End Sub
     ''' <summary>
     ''' The result is a signed Integer, so it turns negative after about 24.9 days of uptime.
     ''' </summary>
-    Public Declare Function GetTickCount Lib "kernel32" () As Integer
+    Public Function GetTickCount() As Integer
+        Return Environment.TickCount
+    End Function
 
     'REGIONAL SETTINGS
     Public Const LOCALE_SSHORTDATE = &H1F

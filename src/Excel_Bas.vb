@@ -6,6 +6,11 @@ Option Explicit On
 ''' Nothing instead of raising, so callers must check results.
 ''' </summary>
 Module Excel_Bas
+
+  Public Enum BeforeAfter
+    Before
+    After
+  End Enum
   ' ******************************************************************************************
   ' * Abstract:   VB functions for interfacing to Microsoft Office 2000.
   ' ******************************************************************************************

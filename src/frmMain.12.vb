@@ -12,23 +12,9 @@ Imports System.Drawing.Drawing2D
 Imports System.Threading
 Partial Friend Class frmMain
     Inherits System.Windows.Forms.Form
-    Friend WithEvents ProgressBar1 As System.Windows.Forms.ProgressBar
-    Friend WithEvents lblEscape As System.Windows.Forms.Label
-    Friend WithEvents picConnectWarning As System.Windows.Forms.PictureBox
-    Friend WithEvents lblStatus As System.Windows.Forms.Label
-    Friend WithEvents btnXML_ApplyLayout As System.Windows.Forms.Button
-    Friend WithEvents grdVehLayouts As System.Windows.Forms.DataGridView
-    Friend WithEvents VehPos As System.Windows.Forms.DataGridViewTextBoxColumn
-    Friend WithEvents UnitSN As System.Windows.Forms.DataGridViewTextBoxColumn
-    Friend WithEvents UnitID As System.Windows.Forms.DataGridViewTextBoxColumn
-
-    Private fbEnableLogging As Boolean
-    Private flLine As Long
-    Private fEncoding As System.Text.Encoding
-    Private fLogFile As System.IO.StreamWriter
 
 
-    Private flstLayouts As List(Of XMLLayouts)
+
     Public Class XMLLayouts
         Property VehPos As Integer = 0
         Property UnitSN As String = Nothing
@@ -355,8 +341,6 @@ Err_UploadFile:
 
     End Sub
 
-    Private flstPositions As List(Of XMLPositions)
-    Private fbBtnApplyXMLLayoutClicked As Boolean
 
     Private Sub btnXML_CancelImport_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnXML_CancelImport.Click
 
@@ -416,7 +400,7 @@ Err_UploadFile:
 
                     nv = New System.Collections.Specialized.NameValueCollection
                     nv.Add("sn", "PRESSUREAGENT")
-                    result = HttpUploadFile("http://" & gsgVMC_WWWDOMAIN & "/VMC_support/checkForCriticalUpdates.php", sFileName, "file", "text/plain", nv, 10)
+                    result = HttpUploadFile("http://" & gsgQUALALIA_WWWDOMAIN & "/VMC_support/checkForCriticalUpdates.php", sFileName, "file", "text/plain", nv, 10)
 
                 Else
                     result = False

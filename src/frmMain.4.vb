@@ -100,7 +100,7 @@ TryEven:
 			Dim oValue As Object = regkey.GetValue("ALTERNATE WWW DOMAIN", "www.support-site.example")
 
 			If Not oValue Is Nothing Then
-				gsgVMC_WWWDOMAIN = oValue.ToString
+				gsgQUALALIA_WWWDOMAIN = oValue.ToString
 			End If
 
 		End If

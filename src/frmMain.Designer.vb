@@ -30,7 +30,7 @@ Partial Class frmMain
         Me.picDownload = New System.Windows.Forms.PictureBox()
         Me.picContactUs = New System.Windows.Forms.PictureBox()
         Me.picVisitUs = New System.Windows.Forms.PictureBox()
-        Me.picQUALALIA = New System.Windows.Forms.PictureBox()
+        Me.picVMC = New System.Windows.Forms.PictureBox()
         Me.picZenteNor = New System.Windows.Forms.PictureBox()
         Me.picSettingsTab = New System.Windows.Forms.PictureBox()
         Me.picDownloadTab = New System.Windows.Forms.PictureBox()
@@ -89,7 +89,7 @@ Partial Class frmMain
         CType(Me.picDownload, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picContactUs, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picVisitUs, System.ComponentModel.ISupportInitialize).BeginInit()
-        CType(Me.picQUALALIA, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.picVMC, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picZenteNor, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picSettingsTab, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picDownloadTab, System.ComponentModel.ISupportInitialize).BeginInit()
@@ -330,16 +330,16 @@ Partial Class frmMain
         Me.picVisitUs.TabStop = False
         Me.ToolTip1.SetToolTip(Me.picVisitUs, "Click here to visit the QUALALIA website")
         '
-        'picQUALALIA
+        'picVMC
         '
-        Me.picQUALALIA.Image = CType(resources.GetObject("picQUALALIA.Image"), System.Drawing.Image)
-        Me.picQUALALIA.Location = New System.Drawing.Point(434, 385)
-        Me.picQUALALIA.Name = "picQUALALIA"
-        Me.picQUALALIA.Size = New System.Drawing.Size(85, 34)
-        Me.picQUALALIA.SizeMode = System.Windows.Forms.PictureBoxSizeMode.AutoSize
-        Me.picQUALALIA.TabIndex = 47
-        Me.picQUALALIA.TabStop = False
-        Me.ToolTip1.SetToolTip(Me.picQUALALIA, "Click here to visit the QUALALIA website")
+        Me.picVMC.Image = CType(resources.GetObject("picVMC.Image"), System.Drawing.Image)
+        Me.picVMC.Location = New System.Drawing.Point(434, 385)
+        Me.picVMC.Name = "picVMC"
+        Me.picVMC.Size = New System.Drawing.Size(85, 34)
+        Me.picVMC.SizeMode = System.Windows.Forms.PictureBoxSizeMode.AutoSize
+        Me.picVMC.TabIndex = 47
+        Me.picVMC.TabStop = False
+        Me.ToolTip1.SetToolTip(Me.picVMC, "Click here to visit the QUALALIA website")
         '
         'picZenteNor
         '
@@ -917,7 +917,7 @@ Partial Class frmMain
         Me.Controls.Add(Me.picDownload)
         Me.Controls.Add(Me.picContactUs)
         Me.Controls.Add(Me.picVisitUs)
-        Me.Controls.Add(Me.picQUALALIA)
+        Me.Controls.Add(Me.picVMC)
         Me.Controls.Add(Me.picZenteNor)
         Me.Controls.Add(Me.picSettingsTab)
         Me.Controls.Add(Me.picDownloadTab)
@@ -943,7 +943,7 @@ Partial Class frmMain
         CType(Me.picDownload, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.picContactUs, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.picVisitUs, System.ComponentModel.ISupportInitialize).EndInit()
-        CType(Me.picQUALALIA, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.picVMC, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.picZenteNor, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.picSettingsTab, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.picDownloadTab, System.ComponentModel.ISupportInitialize).EndInit()
