@@ -489,6 +489,8 @@ GetLatestVersionNumber_Error:
             wresp = wr.GetResponse()
             Dim stream2 As Stream = wresp.GetResponseStream()
             Dim reader2 As New StreamReader(stream2)
+            ' Closed, or the connection stays taken and from the third post on GetRequestStream times out.
+            wresp.Close()
 
             Return True
         Catch ex As Exception

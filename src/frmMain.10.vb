@@ -238,7 +238,7 @@ ErrorHandler:
 				Call Sleep(lInputDelay)
 				
 				ReDim arrBuff(i_MSComm.BytesToRead - 1)
-				i_MSComm.Read(arrBuff, 0, i_MSComm.BytesToRead)
+				If arrBuff.Length > 0 Then i_MSComm.Read(arrBuff, 0, arrBuff.Length)
 				
 				Call WriteToLogOLD(arrBuff, "<")
 				
@@ -255,7 +255,7 @@ ErrorHandler:
 							End If
 						Next 
 						ReDim arrBuff(i_MSComm.BytesToRead - 1)
-						i_MSComm.Read(arrBuff, 0, i_MSComm.BytesToRead)
+						If arrBuff.Length > 0 Then i_MSComm.Read(arrBuff, 0, arrBuff.Length)
 						Call WriteToLogOLD(arrBuff, "<")
 						' DoEvents lets the form handle clicks while a reply is read, which is why
 						' every button handler checks fbBusy first.
@@ -279,7 +279,7 @@ ErrorHandler:
 						Next 
 						
 						ReDim arrBuff(i_MSComm.BytesToRead - 1)
-						i_MSComm.Read(arrBuff, 0, i_MSComm.BytesToRead)
+						If arrBuff.Length > 0 Then i_MSComm.Read(arrBuff, 0, arrBuff.Length)
 						Call WriteToLogOLD(arrBuff, "<")
 						System.Windows.Forms.Application.DoEvents()
 						System.Windows.Forms.Application.DoEvents()
@@ -610,6 +610,48 @@ ErrorHandler:
 ErrorHandler: 
 		Call HgOFF(Me)
 		Call gnErrWhere("cmdTest_Click()")
+		Exit Sub
+		Resume 
+	End Sub
+	
+	Private Sub cmdAutoFind_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdAutoFind.Click
+		Dim sgMSG As String
+		Dim iPort As Integer
+		Dim iSelected As Integer
+		On Error GoTo ErrorHandler
+		
+		sgMSG = ""
+		
+		If fbBusy = False Then
+			fbBusy = True
+			
+			Call HgON(Me)
+			' Each listed port is selected in turn (which points SerialPort1 at it) until the device answers.
+			iSelected = cboCommPort.SelectedIndex
+			For iPort = 0 To cboCommPort.Items.Count - 1
+				cboCommPort.SelectedIndex = iPort
+				If InitializeDevice(SerialPort1) Then
+					sgMSG = "ZenteNor device found on " & cboCommPort.Text
+					Exit For
+				End If
+			Next 
+			If Len(sgMSG) = 0 Then
+				cboCommPort.SelectedIndex = iSelected
+				sgMSG = "ZenteNor device NOT found on any COM port"
+			End If
+			Call HgOFF(Me)
+			
+			MsgBox(sgMSG, MsgBoxStyle.Exclamation, Me.Text)
+			
+			fbBusy = False
+		Else
+			Beep()
+		End If
+		
+		Exit Sub
+ErrorHandler: 
+		Call HgOFF(Me)
+		Call gnErrWhere("cmdAutoFind_Click()")
 		Exit Sub
 		Resume 
 	End Sub

@@ -138,7 +138,7 @@ Partial Friend Class frmMain
 
                     ' After validation, the form switches to the layout screen and waits for the
                     ' user to apply layouts, which runs this handler again.
-                    If fbBtnApplyXMLLayoutClicked = False Then
+                    If fbBtnApplyXMLLayoutClicked = False AndAlso bResult Then
                         SetMode("XMLVehicleLayoutNEW")
                     Else
                         'Hide progress bar and enable download button as we are done
@@ -622,7 +622,7 @@ ErrorHandler:
                     End With
 
                     'Track the current Monitor's device ID (DSN)
-                    _monitorId = XMLLayoutsItem.UnitID
+                    _monitorId = XMLLayoutsItem.UnitSN.Split("-")(0)
 
                     'Code Reuse - Set up the spreadsheet
                     bResult = Excel_Init(fxlApp, fxlBook)

@@ -71,11 +71,11 @@ Partial Class frmMain
     Private timerDelegate As System.Threading.TimerCallback = New System.Threading.TimerCallback(AddressOf CallHomeTimer)
     Private autoEvent As New System.Threading.AutoResetEvent(True)
     ''' <summary>
-    ''' Due time 0 starts CallHomeTimer at once, while fields are still initialising and before
-    ''' InitializeComponent runs. It then repeats every 2 minutes on a thread-pool thread, so the
-    ''' callback must not assume the form's controls exist.
+    ''' First due after 2 minutes, once frmMain_Load has read the support site's domain. It then
+    ''' repeats every 2 minutes on a thread-pool thread, so the callback must not assume the form's
+    ''' controls exist.
     ''' </summary>
-    Private CallHomeSchedule As New System.Threading.Timer(timerDelegate, autoEvent, 0, TIMER_INTERVAL)
+    Private CallHomeSchedule As New System.Threading.Timer(timerDelegate, autoEvent, TIMER_INTERVAL, TIMER_INTERVAL)
 
     <System.Diagnostics.DebuggerNonUserCode()> _
     Public Sub New()

@@ -39,8 +39,6 @@ Partial Class frmMain
 		' place.
 		lblDL_Industrial.Top = lblDL_PULSEandIndustrial.Top
 
-		Call LoadWebImageToPictureBox(picBannerAd, "http://203.0.113.10/VMC_support/PressureAgentImages/default.png")
-
 TryThis:
 		sgWhere = "1"
 		gsgVersion = My.Application.Info.Title & " v" & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Build & "." & My.Application.Info.Version.Revision
@@ -111,6 +109,7 @@ TryEven:
 		If Not regkey Is Nothing Then
 			regkey.Close()
 		End If
+		Call LoadWebImageToPictureBox(picBannerAd, "http://" & gsgQUALALIA_WWWDOMAIN & "/VMC_support/PressureAgentImages/default.png")
 
 		sgWhere = "10"
 

@@ -71,6 +71,7 @@ Partial Friend Class frmMain
             farrSummary(PosLoop, 5) = 0 'n warnings
             farrSummary(PosLoop, 6) = 0 'n high temp
             farrSummary(PosLoop, 7) = 0 'RF
+            farrSummary(PosLoop, 8) = "" 'messages
             farrSummary(PosLoop, 9) = 0
         Next
 
