@@ -218,9 +218,6 @@ ErrorHandler:
 			lInputDelay = CInt(txtCommDelay.Text)
 		End If
 		
-		' When nothing is waiting, BytesToRead - 1 is -1 and ReDim gives an empty array instead of
-		' failing.
-		ReDim arrBuff(i_MSComm.BytesToRead - 1)
 		sgResult = ""
 		If OpenPort(i_MSComm) Then
 			i_MSComm.Encoding = fEncoding
@@ -237,6 +234,8 @@ ErrorHandler:
 				' is 500 unless txtCommDelay holds a number.
 				Call Sleep(lInputDelay)
 				
+				' When nothing is waiting, BytesToRead - 1 is -1 and ReDim gives an empty array instead of
+				' failing.
 				ReDim arrBuff(i_MSComm.BytesToRead - 1)
 				If arrBuff.Length > 0 Then i_MSComm.Read(arrBuff, 0, arrBuff.Length)
 				

@@ -35,7 +35,6 @@ Public Class DeviceTests
             arrRec.CopyTo(arrAp3, 1024 + 27 * r)
         Next
         File.WriteAllBytes(sgAp3, arrAp3)
-        Run("bash", sgDir & "start.sh --build").WaitForExit()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -69,7 +68,6 @@ Public Class DeviceTests
 
     Private Shared Sub UsePort(ByVal f As CyveVik.frmMain, ByVal sgPort As String)
         f.txtCommDelay.Text = "200"
-        f.cboCommPort.Items.Add(sgPort)
         f.cboCommPort.SelectedItem = sgPort
     End Sub
 
