@@ -51,6 +51,7 @@ Partial Friend Class frmMain
             bResult = Excel_Init(fxlApp, fxlBook) AndAlso InitArrays()
             fCSVFile = My.Computer.FileSystem.OpenTextFileWriter(Path.ChangeExtension(fsgImportFile, ".csv"), False, fEncoding)
             fdStartDate = Nothing
+            fdEndDate = Nothing
 
             'Readings: kind, date and time, then TIREWORDS bytes for each position in use; a record cut short ends the data
             ReDim arrRec(5 + TIREWORDS * iPositions)

@@ -192,34 +192,34 @@ ErrorHandler:
 
         With i_elem.Attributes
 
-            io_dTimestamp = DateTime.Parse(.Item("tstamp").Value, CultureInfo.GetCultureInfo("en-US"), DateTimeStyles.AssumeLocal)
+            io_dTimestamp = DateTime.Parse(.ItemOf("tstamp").Value, CultureInfo.GetCultureInfo("en-US"), DateTimeStyles.AssumeLocal)
 
-            Select Case .Item("type").Value
+            Select Case .ItemOf("type").Value
 
                 Case "unit"
-                    io_iVehPos = CShort(.Item("upos").Value)
+                    io_iVehPos = CShort(.ItemOf("upos").Value)
 
                 Case "sens"
-                    iTyre = CInt(.Item("tpos").Value)
+                    iTyre = CInt(.ItemOf("tpos").Value)
                     If fdStartDate = Nothing Then fdStartDate = io_dTimestamp
-                    farrSensorIDs(iTyre) = .Item("sid").Value
+                    farrSensorIDs(iTyre) = .ItemOf("sid").Value
 
-                    If Not WriteExcelLine(io_lLineCount(iTyre), _monitorId, io_dTimestamp, .Item("sid").Value, .Item("tpos").Value, .Item("pres").Value, CShort(.Item("temp").Value), .Item("ref").Value, IIf(.Item("fault").Value = "0", "", .Item("fault").Value), .Item("rf").Value, iTyre) Then
+                    If Not WriteExcelLine(io_lLineCount(iTyre), _monitorId, io_dTimestamp, .ItemOf("sid").Value, .ItemOf("tpos").Value, .ItemOf("pres").Value, CShort(.ItemOf("temp").Value), .ItemOf("ref").Value, IIf(.ItemOf("fault").Value = "0", "", .ItemOf("fault").Value), .ItemOf("rf").Value, iTyre) Then
                         Return False
                     End If
 
                     'Summary figures: pressures in PSI (Excel_SummarySheet converts them), counts, average RF
-                    farrSummary(iTyre, IX_SUMMARY_PRESSURE) = CInt(.Item("pres").Value)
-                    If CInt(.Item("ref").Value) > 0 And CInt(.Item("ref").Value) < 250 Then farrSummary(iTyre, IX_SUMMARY_REFPRESSURE) = CInt(.Item("ref").Value)
+                    farrSummary(iTyre, IX_SUMMARY_PRESSURE) = CInt(.ItemOf("pres").Value)
+                    If CInt(.ItemOf("ref").Value) > 0 And CInt(.ItemOf("ref").Value) < 250 Then farrSummary(iTyre, IX_SUMMARY_REFPRESSURE) = CInt(.ItemOf("ref").Value)
                     farrSummary(iTyre, IX_SUMMARY_NUMREADINGS) += 1
-                    If CInt(.Item("temp").Value) < 249 And CInt(.Item("temp").Value) > ALARM_HIGHTEMP Then farrSummary(iTyre, IX_SUMMARY_NUMHIGHTEMP) += 1
+                    If CInt(.ItemOf("temp").Value) < 249 And CInt(.ItemOf("temp").Value) > ALARM_HIGHTEMP Then farrSummary(iTyre, IX_SUMMARY_NUMHIGHTEMP) += 1
                     farrSummary(iTyre, IX_SUMMARY_RFCOUNT) += 1
-                    farrSummary(iTyre, IX_SUMMARY_RFSTRENGTH) += (CInt(.Item("rf").Value) - farrSummary(iTyre, IX_SUMMARY_RFSTRENGTH)) / farrSummary(iTyre, IX_SUMMARY_RFCOUNT)
+                    farrSummary(iTyre, IX_SUMMARY_RFSTRENGTH) += (CInt(.ItemOf("rf").Value) - farrSummary(iTyre, IX_SUMMARY_RFSTRENGTH)) / farrSummary(iTyre, IX_SUMMARY_RFCOUNT)
 
                 Case "alert"
-                    iTyre = CInt(.Item("tpos").Value)
+                    iTyre = CInt(.ItemOf("tpos").Value)
                     farrSummary(iTyre, IX_SUMMARY_NUMWARNINGS) += 1
-                    fcolAlerts.Add(fiNumAlerts, "", "", New Object() {iTyre, io_dTimestamp, .Item("msg").Value, IIf(fsgPressureUnit = "PSI", .Item("pres").Value, PSItoBAR(.Item("pres").Value, 2)), IIf(fsgPressureUnit = "PSI", .Item("ref").Value, PSItoBAR(.Item("ref").Value, 2))}, Nothing)
+                    fcolAlerts.Add(fiNumAlerts, "", "", New Object() {iTyre, io_dTimestamp, .ItemOf("msg").Value, IIf(fsgPressureUnit = "PSI", .ItemOf("pres").Value, PSItoBAR(.ItemOf("pres").Value, 2)), IIf(fsgPressureUnit = "PSI", .ItemOf("ref").Value, PSItoBAR(.ItemOf("ref").Value, 2))}, Nothing)
                     fiNumAlerts += 1
 
             End Select

@@ -5,7 +5,7 @@ Namespace Microsoft.VisualBasic.Compatibility.VB6
     Public Module Support
 
         Public Function Format(ByVal Expression As Object, Optional ByVal Style As String = "") As String
-            Return Strings.Format(Expression, Style)
+            Return Strings.Format(If(TypeOf Expression Is String AndAlso IsNumeric(Expression), Val(Expression), Expression), Style)
         End Function
 
         Public Function CopyArray(ByVal Source As Array) As Array

@@ -120,7 +120,7 @@ Namespace Microsoft.Office.Interop.Excel
         Friend Shared Function Txt(v As Object) As String
             If TypeOf v Is Range Then Return "=" & DirectCast(v, Range).External
             Dim f = TryCast(v, IFormattable)
-            Return If(f Is Nothing, CStr(v), f.ToString(Nothing, Globalization.CultureInfo.GetCultureInfo("en-US"))).Replace(vbCr, "").Replace(vbLf, "\n")
+            Return If(f Is Nothing, CStr(v) & "", f.ToString(Nothing, Globalization.CultureInfo.GetCultureInfo("en-US"))).Replace(vbCr, "").Replace(vbLf, "\n")
         End Function
     End Class
 
