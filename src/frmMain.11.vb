@@ -442,7 +442,7 @@ ErrorHandler:
                     ' Erasing is offered only for serial downloads. When the erase question is
                     ' shown, it serves as the completion notice, so no "Download Complete."
                     ' message is added.
-                    If chkPromptToErase.Checked = True And fsgImportFile Is Nothing Then
+                    If chkPromptToErase.Checked = True And Not fbImportFromExistingAP3File Then
                         sgProgress = "22"
                         If fbCancelDownload = False And MsgBox("Download complete." & vbNewLine & vbNewLine & "Do you want to erase the device's memory?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, Text) = MsgBoxResult.Yes Then
                             sgProgress = "23"
@@ -456,7 +456,7 @@ ErrorHandler:
                         End If
 
                     Else
-                        If fsgImportFile Is Nothing Then
+                        If Not fbImportFromExistingAP3File Then
                             sgError = "Download Complete."
                         Else
                             sgError = "Import Complete."
@@ -464,7 +464,7 @@ ErrorHandler:
 
                     End If
 
-                    If bSyncDate And fbCancelDownload = False And fsgImportFile Is Nothing Then
+                    If bSyncDate And fbCancelDownload = False And Not fbImportFromExistingAP3File Then
                         ' The monitor's date is set only after a live serial download, never after
                         ' an import.
                         bResult = SetDate(SerialPort1, True)

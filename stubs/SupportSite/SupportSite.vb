@@ -10,8 +10,10 @@ Imports System.Text
 
 Module SupportSite
     Sub Main(ByVal args As String())
-        Dim sgFolder As String = Path.GetFullPath(args(2)), iCount As Integer = 0
+        Dim sgFolder As String = Path.GetFullPath(args(2))
         Directory.CreateDirectory(sgFolder)
+        ' Numbered on from what the folder holds, so a restarted site overwrites no earlier post.
+        Dim iCount As Integer = Directory.GetFiles(sgFolder).Length
         Dim msPng As New MemoryStream
         Using bmp As New Drawing.Bitmap(125, 302)
             Drawing.Graphics.FromImage(bmp).Clear(Drawing.Color.White)
@@ -57,7 +59,11 @@ Module SupportSite
             End Select
             If sgOut IsNot Nothing Then arrOut = Encoding.UTF8.GetBytes(sgOut)
             oCtx.Response.StatusCode = If(arrOut Is Nothing, 404, 200)
-            If arrOut IsNot Nothing Then oCtx.Response.OutputStream.Write(arrOut, 0, arrOut.Length)
+            If arrOut IsNot Nothing Then
+                ' With a length, an HTTP/1.0 keep-alive client (UploadFile) knows where the answer ends.
+                oCtx.Response.ContentLength64 = arrOut.Length
+                oCtx.Response.OutputStream.Write(arrOut, 0, arrOut.Length)
+            End If
             oCtx.Response.Close()
             Console.WriteLine(oReq.HttpMethod & " " & oReq.Url.PathAndQuery & " -> " & oCtx.Response.StatusCode & " " & sgOut)
         Loop

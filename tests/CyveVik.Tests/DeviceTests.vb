@@ -190,8 +190,11 @@ Public Class DeviceTests
         UI.WithForm(Sub(f)
                         UsePort(f, PORT)
                         f.chkPromptToErase.Checked = True
+                        Dim sgReport As String = Microsoft.Office.Interop.Excel.Application.LastReportPath
                         Click(f, "cmdDownload_Click")
                         Assert.Equal("Download complete." & vbNewLine & vbNewLine & "Do you want to erase the device's memory?", Said())
+                        Assert.NotEqual(sgReport, Microsoft.Office.Interop.Excel.Application.LastReportPath)
+                        Assert.Contains("AB123", File.ReadAllText(Microsoft.Office.Interop.Excel.Application.LastReportPath))
                         arrAp3(1022) = 5
                         Assert.Equal(arrAp3, File.ReadAllBytes(UI.Field(f, "fsgImportFile")))
                         Assert.Equal(1024, New FileInfo(sgAp3).Length)

@@ -36,7 +36,7 @@ Public Class SiteTests
     End Sub
 
     Private Function Received() As String
-        Return String.Join("", Directory.GetFiles(fsgFolder).OrderBy(Function(s) s).Select(Function(s) File.ReadAllText(s)))
+        Return String.Join("", Directory.GetFiles(fsgFolder).Select(Function(s) File.ReadAllText(s)))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
@@ -72,9 +72,8 @@ Public Class SiteTests
                             Assert.False(File.Exists(fsgLog))
                         Next
                     End Sub)
-        Assert.Equal(3, Directory.GetFiles(fsgFolder).Length)
-        Assert.StartsWith("AAAAAAAA|", Received())
-        Assert.EndsWith("|4|1|" & fVersion.ToString() & vbCrLf, Received())
+        Assert.Equal(3, Received().Split({"AAAAAAAA|"}, StringSplitOptions.None).Length - 1)
+        Assert.Contains("|4|1|" & fVersion.ToString() & Environment.NewLine, Received())
     End Sub
 
     <Fact>
@@ -88,7 +87,7 @@ Public Class SiteTests
                         UI.CallPrivate(f, "CallHomeTimer", New Object() {Nothing})
                     End Sub)
         Assert.False(File.Exists(fsgLog))
-        Assert.StartsWith("MON01|", Received())
+        Assert.Contains("MON01|", Received())
     End Sub
 
     <Fact>
@@ -98,9 +97,29 @@ Public Class SiteTests
         File.WriteAllBytes(sgFile, Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray())
         UI.Answers.Enqueue(sgFile)
         UI.WithForm(Sub(f) UI.CallPrivate(f, "cmdUpload_Click", f.cmdUpload, EventArgs.Empty))
-        Assert.Equal(File.ReadAllBytes(sgFile), File.ReadAllBytes(Directory.GetFiles(fsgFolder).Single()))
+        Assert.Equal(File.ReadAllBytes(sgFile), File.ReadAllBytes(Directory.GetFiles(fsgFolder, "*_upload.bin").Single()))
         Assert.Equal({"Upload: Received upload.bin (256 bytes)"}, UI.Messages)
         File.Delete(sgFile)
+    End Sub
+
+    <Fact>
+    Public Sub LinksAskForTheirAddressesAndHoverTurnsTheButtonsGreen()
+        StartSite(fVersion.ToString())
+        Dim Pixel = Function(i As Image) CType(i, Bitmap).GetPixel(0, 0).ToArgb()
+        UI.WithForm(Sub(f)
+                        For Each pic As PictureBox In {f.picVisitUs, f.picContactUs, f.picVMC, f.picBannerAd}
+                            UI.CallPrivate(f, pic.Name & "_Click", pic, EventArgs.Empty)
+                        Next
+                        Dim R = CyveVik.My.Resources.Resources.ResourceManager
+                        For Each pic As PictureBox In {f.picVisitUs, f.picContactUs, f.picDownload}
+                            UI.CallPrivate(f, "picLink_MouseEnter", pic, EventArgs.Empty)
+                            Assert.Equal(Pixel(R.GetObject(pic.Name.Substring(3) & "_green")), Pixel(pic.Image))
+                            UI.CallPrivate(f, "picLink_MouseLeave", pic, EventArgs.Empty)
+                            Assert.Equal(Pixel(R.GetObject(pic.Name.Substring(3) & "_blue")), Pixel(pic.Image))
+                        Next
+                    End Sub)
+        Assert.Equal({"http://www.harborfleet.example", "mailto:info@harborfleet.example", "http://www.harborfleet.example", "http://127.0.0.1:" & fiPort & "/harborfleet_pressureagent_download.html"},
+                     UI.Messages.Select(Function(m) m.Substring(m.IndexOf("Debug Code: ") + 12)))
     End Sub
 
 End Class
