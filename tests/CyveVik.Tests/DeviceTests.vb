@@ -9,7 +9,8 @@ Imports System.Threading
 Public Class DeviceTests
     Implements IDisposable
 
-    Private Const PORT As String = "/dev/ttyUSB9", SILENT As String = "/dev/ttyUSB8", PLAYER As String = "/tmp/device-player"
+    ' Links of this process alone (the program lists /dev/ttyUSB*)
+    Private Shared ReadOnly PORT As String = "/dev/ttyUSB9" & Process.GetCurrentProcess().Id, SILENT As String = PORT & "8", PLAYER As String = "/tmp/device-player" & PORT.Substring(12)
     Private Shared ReadOnly sgDir As String = FindDir()
     Private ReadOnly colProcs As New List(Of Process)
     Private ReadOnly sgAp3 As String = Path.GetTempFileName()
@@ -45,16 +46,15 @@ Public Class DeviceTests
         File.Delete(sgAp3)
     End Sub
 
-    Private Function Run(ByVal sgFile As String, ByVal sgArgs As String, Optional ByVal sgLink As String = Nothing) As Process
-        If sgLink IsNot Nothing Then File.Delete(sgLink)
-        Dim p As Process = Process.Start(New ProcessStartInfo(sgFile, sgArgs) With {.UseShellExecute = False})
-        colProcs.Add(p)
+    ' Starts socat (through start.sh for the stand-in) and waits for its link
+    Private Sub Run(ByVal sgFile As String, ByVal sgArgs As String, ByVal sgLink As String)
+        File.Delete(sgLink)
+        colProcs.Add(Process.Start(New ProcessStartInfo(sgFile, sgArgs) With {.UseShellExecute = False}))
         For i As Integer = 1 To 600
-            If sgLink Is Nothing OrElse File.Exists(sgLink) Then Exit For
+            If File.Exists(sgLink) Then Exit For
             Thread.Sleep(100)
         Next
-        Return p
-    End Function
+    End Sub
 
     Private Sub StartDevice()
         Run("bash", sgDir & "start.sh " & sgAp3 & " " & PORT, PORT)
@@ -206,24 +206,23 @@ Public Class DeviceTests
     Public Sub TransferNaksABadPacketAndTakesItResent()
         StartPair()
         Dim colGot As New List(Of Integer)
-        Dim tDevice As New Thread(Sub()
-                                      Using sp As New SerialPort(PLAYER, 38400) With {.ReadTimeout = 20000}
-                                          sp.Open()
-                                          Dim arrPkt(1028) As Byte
-                                          arrPkt(0) = 2
-                                          arrPkt(1) = 1
-                                          arrPkt(1028) = 1
-                                          colGot.Add(sp.ReadByte())
-                                          sp.Write(arrPkt, 0, 1029)
-                                          colGot.Add(sp.ReadByte())
-                                          arrPkt(1028) = 0
-                                          sp.Write(arrPkt, 0, 1029)
-                                          colGot.Add(sp.ReadByte())
-                                          sp.Write({4}, 0, 1)
-                                          colGot.Add(sp.ReadByte())
-                                      End Using
-                                  End Sub)
-        tDevice.Start()
+        Dim tDevice As Tasks.Task = Tasks.Task.Run(Sub()
+                                                       Using sp As New SerialPort(PLAYER, 38400) With {.ReadTimeout = 20000}
+                                                           sp.Open()
+                                                           Dim arrPkt(1028) As Byte
+                                                           arrPkt(0) = 2
+                                                           arrPkt(1) = 1
+                                                           arrPkt(1028) = 1
+                                                           colGot.Add(sp.ReadByte())
+                                                           sp.Write(arrPkt, 0, 1029)
+                                                           colGot.Add(sp.ReadByte())
+                                                           arrPkt(1028) = 0
+                                                           sp.Write(arrPkt, 0, 1029)
+                                                           colGot.Add(sp.ReadByte())
+                                                           sp.Write({4}, 0, 1)
+                                                           colGot.Add(sp.ReadByte())
+                                                       End Using
+                                                   End Sub)
         Thread.Sleep(500)
         UI.WithForm(Sub(f)
                         UsePort(f, SILENT)
@@ -231,7 +230,7 @@ Public Class DeviceTests
                         Assert.True(UI.CallPrivate(f, "DownloadToAP3File_SR", arrArgs))
                         Assert.Equal(New Byte(1023) {}, File.ReadAllBytes(UI.Field(f, "fsgImportFile")))
                     End Sub)
-        tDevice.Join()
+        tDevice.Wait()
         Assert.Equal({AscW("C"), 21, 6, 6}, colGot)
     End Sub
 
