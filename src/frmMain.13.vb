@@ -40,13 +40,14 @@ SetMode_error:
         cboAlarmHigh1.Text = "+24%"
         If regkey Is Nothing Then Return False
 
-        cboCommPort.Text = regkey.GetValue("CommPort", "")
-        txtCommDelay.Text = regkey.GetValue("CommDelay", "500")
-        cboPressureUnit.Text = regkey.GetValue("PressureUnit", "PSI")
-        cboTempUnit.Text = regkey.GetValue("TempUnit", "C")
-        cboAlarmHigh1.Text = regkey.GetValue("AlarmHigh1", "+24%")
-        chkPromptToErase.Checked = CBool(regkey.GetValue("PromptToErase", "True"))
-        chkSyncDateAfterDownloadOrErase.Checked = CBool(regkey.GetValue("SyncDate", "True"))
+        'A value not saved keeps the default shown
+        cboCommPort.Text = regkey.GetValue("CommPort", cboCommPort.Text)
+        txtCommDelay.Text = regkey.GetValue("CommDelay", txtCommDelay.Text)
+        cboPressureUnit.Text = regkey.GetValue("PressureUnit", cboPressureUnit.Text)
+        cboTempUnit.Text = regkey.GetValue("TempUnit", cboTempUnit.Text)
+        cboAlarmHigh1.Text = regkey.GetValue("AlarmHigh1", cboAlarmHigh1.Text)
+        chkPromptToErase.Checked = CBool(regkey.GetValue("PromptToErase", chkPromptToErase.Checked))
+        chkSyncDateAfterDownloadOrErase.Checked = CBool(regkey.GetValue("SyncDate", chkSyncDateAfterDownloadOrErase.Checked))
         regkey.Close()
         LoadSettings = True
 
