@@ -268,6 +268,7 @@ Err_UploadFile:
         picConnectWarning.Visible = True
         lblStatus.Text = ""
         lblStatus.Visible = False
+        picImport.Image = My.Resources.FileImport_blue
         Me.Refresh()
 
         SetMode("Download")
@@ -344,6 +345,7 @@ Err_UploadFile:
 
     Private Sub btnXML_CancelImport_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnXML_CancelImport.Click
 
+        btnCancelImportXML_Click(sender, e)
         flstLayouts.Clear()
         flstPositions.Clear()
 

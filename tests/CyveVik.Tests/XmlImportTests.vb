@@ -105,6 +105,8 @@ Public Class XmlImportTests
                                          Assert.True(f.pnlSettings.Visible)
                                          Assert.False(f.pnlXML_Layouts.Visible)
                                          Assert.Empty(UI.Field(f, "flstLayouts"))
+                                         UI.CallPrivate(f, "picDownloadTab_Click", f.picDownloadTab, EventArgs.Empty)
+                                         Assert.False(f.ProgressBar1.Visible OrElse f.lblEscape.Visible)
                                      End Sub)
         Assert.Empty(lstBooks)
         Assert.Empty(UI.Messages)
