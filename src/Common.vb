@@ -81,7 +81,7 @@ Module Common
 
     Public Function gnReplaceString(ByRef InputString_Renamed As String, ByRef SearchString As String, ByRef NewString As String) As String
         Dim Str As String = ""
-        Dim StringStart As Short
+        Dim StringStart As Integer
 
         ' An empty SearchString returns an empty string, not the input.
         If Len(SearchString) > 0 Then
@@ -307,9 +307,10 @@ CultureInfoOFF_error:
         sDateFormat = Space$(lLen)
 
         lLen = GetLocaleInfo(LCID, LOCALE_SSHORTDATE, sDateFormat, Len(sDateFormat))
-        ' A zero return means the call failed, and an empty string is returned.
+        ' A zero return means the call failed, and an empty string is returned. The length counts
+        ' the terminating null, which is left off.
         If lLen Then
-            LocaleShortDate = Left$(sDateFormat, lLen)
+            LocaleShortDate = Left$(sDateFormat, lLen - 1)
         Else
             LocaleShortDate = ""
         End If
@@ -467,15 +468,15 @@ GetLatestVersionNumber_Error:
         Dim headerbytes As Byte() = System.Text.Encoding.UTF8.GetBytes(header)
         rs.Write(headerbytes, 0, headerbytes.Length)
 
-        Dim fileStream As New FileStream(file, FileMode.Open, FileAccess.Read)
-        Dim buffer As Byte() = New Byte(4095) {}
-        Dim bytesRead As Integer = 0
-        ' InlineAssignHelper assigns and tests the read count in one expression. The loop ends
-        ' when Read returns 0.
-        Do While (InlineAssignHelper(bytesRead, fileStream.Read(buffer, 0, buffer.Length))) <> 0
-            rs.Write(buffer, 0, bytesRead)
-        Loop
-        fileStream.Close()
+        Using fileStream As New FileStream(file, FileMode.Open, FileAccess.Read)
+            Dim buffer As Byte() = New Byte(4095) {}
+            Dim bytesRead As Integer = 0
+            ' InlineAssignHelper assigns and tests the read count in one expression. The loop ends
+            ' when Read returns 0.
+            Do While (InlineAssignHelper(bytesRead, fileStream.Read(buffer, 0, buffer.Length))) <> 0
+                rs.Write(buffer, 0, bytesRead)
+            Loop
+        End Using
 
         ' The trailing "--" after the boundary marks the end of the body.
         Dim trailer As Byte() = System.Text.Encoding.ASCII.GetBytes(Convert.ToString(ControlChars.CrLf & "--") & boundary & "--" & ControlChars.CrLf)

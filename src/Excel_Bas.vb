@@ -95,7 +95,7 @@ L0:
       ' From here on errors no longer reach L0. A bad or duplicate name is skipped and the
       ' function still returns True.
       On Error Resume Next
-      iNumSheets = UBound(i_arrSheetNames)
+      iNumSheets = UBound(i_arrSheetNames) + 1
       If Err.Number = 0 Then
         For iSht = 1 To iNumSheets
           ' Sheets are 1-based and the names array is 0-based, so sheet 1 takes element 0.
@@ -112,6 +112,7 @@ L0:
 
 L0:
     Call gnErrWhere("xlNewWorkbook()", Nothing, "")
+    i_xlApp.DisplayAlerts = True
     xlNewWorkbook = False
     Exit Function
     Resume
@@ -297,9 +298,9 @@ L0:
     ' Rounds up to the row that contains the position, and an exact multiple stays on that row.
     ' With a row height of 15, a position of 40 gives 2.67 and so row 3, while 30 gives row 2.
     sRow = IIf(sRow > Int(sRow), Int(sRow) + 1, CShort(sRow))
-    ' This is the row number times the height, which is the bottom edge of the chosen row: 45 for
-    ' row 3 above.
-    io_sTop = sRow * sRowHt
+    ' This is the row number less one times the height, which is the top edge of the chosen row: 30
+    ' for row 3 above.
+    io_sTop = (sRow - 1) * sRowHt
 
     ' Select cell
     xlRowAtPosition = i_xlSheet.Cells(sRow, 1)

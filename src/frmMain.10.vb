@@ -262,7 +262,7 @@ ErrorHandler:
 						System.Windows.Forms.Application.DoEvents()
 					Loop 
 					
-					If i_MSComm.BytesToRead > 0 Then
+					If i_MSComm.BytesToRead > 0 And System.Diagnostics.Debugger.IsAttached Then
 						Stop
 					End If
 					
@@ -288,7 +288,7 @@ ErrorHandler:
 					' -1 when nothing arrived.
 					fBuffSize = fBuffSize - 1
 					
-					If i_MSComm.BytesToRead > 0 Then
+					If i_MSComm.BytesToRead > 0 And System.Diagnostics.Debugger.IsAttached Then
 						Stop
 					End If
 				End If
@@ -406,7 +406,13 @@ ErrorHandler:
 				Else
 					sgMSG = "The date and time was successfully set"
 				End If
+			Else
+				bResult = False
+				sgMSG = "The date and time could not be set"
 			End If
+		Else
+			bResult = False
+			sgMSG = "The date and time could not be set"
 		End If
 		
 		If Len(sgMSG) > 0 And i_bSilent = False Then
@@ -446,6 +452,7 @@ ErrorHandler:
 			End If
 			lRetries = lRetries + 1
 		Loop 
+		If bResult = False Then sgMSG = "Extra Status Storage could not be set to '" & i_sgNewStatus & "'"
 		
 		If Len(sgMSG) > 0 Then
 			MsgBox(sgMSG, MsgBoxStyle.Information, Me.Text)
@@ -546,6 +553,9 @@ ErrorHandler:
 				Else
 					io_sgMSG = "The Logging Interval was sent to the device but we were unable to verify if it was correctly set."
 				End If
+			Else
+				bResult = False
+				io_sgMSG = "The Logging Interval could not be set"
 			End If
 		Else
 			io_sgMSG = "Please check the Logging Interval you entered and try again"

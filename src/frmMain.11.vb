@@ -31,6 +31,8 @@ Partial Friend Class frmMain
         Dim sgError As String
         Dim dialog As OpenFileDialog
         Dim bResult As Boolean
+        ' The apply pass clears fbBtnApplyXMLLayoutClicked below, so the pass is kept here for the log.
+        Dim bApplyPass As Boolean = fbBtnApplyXMLLayoutClicked
 
         Dim elemList As XmlNodeList = Nothing
 
@@ -187,7 +189,7 @@ Partial Friend Class frmMain
 
         ' The log file is closed only after the apply pass. The validation pass leaves it open so
         ' the import pass can keep writing to it.
-        If fbBtnApplyXMLLayoutClicked = True And fbEnableLogging = True And fLogFile IsNot Nothing Then
+        If bApplyPass = True And fbEnableLogging = True And fLogFile IsNot Nothing Then
             fLogFile.Close()
         End If
 
@@ -522,6 +524,8 @@ ErrorHandler:
         Exit Sub
 
 ErrorHandler:
+
+        HgOFF(Me)
 
         'Hide progress bar and enable download button as we are done
         ProgressBar1.Visible = False
@@ -1034,7 +1038,7 @@ ErrorHandler:
                                             XMLLayoutsItem.dTimestamp = dTimestamp
 
                                             'Builds a NEW list containing only RELEVANT layouts
-                                            Dim XMLLayoutsCheck = flstLayouts.Where(Function(f) f.UnitSN = XMLLayoutsItem.UnitSN And f.RawLayout = XMLLayoutsItem.RawLayout Or f.Layout = XMLLayoutsItem.Layout).Count
+                                            Dim XMLLayoutsCheck = flstLayouts.Where(Function(f) f.UnitSN = XMLLayoutsItem.UnitSN And (f.RawLayout = XMLLayoutsItem.RawLayout Or f.Layout = XMLLayoutsItem.Layout)).Count
 
                                             'If No entries found, add the NEW layout to the list
                                             If XMLLayoutsCheck = 0 Then

@@ -95,7 +95,8 @@ Partial Friend Class frmMain
         postHeader.Append(vbCrLf)
 
         Dim postHeaderBytes As Byte() = Encoding.ASCII.GetBytes(postHeader.ToString)
-        Dim boundarybytes As Byte() = Encoding.ASCII.GetBytes(vbCrLf + "--" + boundarystring + vbCrLf)
+        ' The trailing "--" makes this the closing boundary that ends the body.
+        Dim boundarybytes As Byte() = Encoding.ASCII.GetBytes(vbCrLf + "--" + boundarystring + "--" + vbCrLf)
 
         fstream = New FileStream(strUploadfile, FileMode.Open, FileAccess.Read)
 
@@ -141,12 +142,16 @@ Partial Friend Class frmMain
 ' Any failure returns whatever UploadFile holds, which is Nothing if the response was never read.
 Err_UploadFile:
         If Debugger.IsAttached Then Debugger.Break()
+        ' An error status comes as a WebException that holds the response; On Error below clears Err.
+        Dim exUpload As Exception = Err.GetException()
 
         ' This stops Close on a stream that was never opened (Nothing) from jumping back into this
         ' handler.
         On Error Resume Next
         fstream.Close()
         requestStream.Close()
+        wr.Close()
+        CType(exUpload, WebException).Response.Close()
         Return UploadFile
         Resume
     End Function
@@ -248,7 +253,7 @@ Err_UploadFile:
         Dim FullImageURL As String = Trim(ImageURL)
         Try
             ' if url image path doesn't start with http add it
-            If FullImageURL.ToLower.StartsWith("http://") = False Then
+            If FullImageURL.ToLower.StartsWith("http://") = False And FullImageURL.ToLower.StartsWith("https://") = False Then
                 FullImageURL = "http://" + FullImageURL
             End If
 

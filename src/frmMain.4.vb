@@ -160,7 +160,6 @@ GetGoing:
 TryThis:
 		io_fxlApp = New Excel.Application
 		CultureInfoON(io_fxlApp)
-		io_fxlApp = New Excel.Application
 		' The comparison with 12 parses the string in the current culture, so "14.0" becomes
 		' "14,0" there and reads as 14; version 12 itself gets no date format.
 		If NumberFormatInfo.CurrentInfo.NumberDecimalSeparator = "," Then

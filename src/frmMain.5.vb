@@ -34,7 +34,7 @@ Partial Friend Class frmMain
         Dim iColMargin As Short = 0
         Dim iVMCcol As Short = 0
         Dim iPressProCol As Short = 0
-        Dim iMinPressure, iMaxPressure As Short
+        Dim iMinPressure As Short, iMaxPressure As Single
         Dim lSheetStartRow As Long = 30
         Dim iChartTop As Integer = ALARM_HIGHTEMP
         Dim iChartHt As Integer = 250
@@ -174,26 +174,24 @@ Partial Friend Class frmMain
 125:
                         iPosition = iUnits
                         'anything except "No Data" / "Unused" needs to be converted from PSI
-                        If fsgPressureUnit <> "PSI" Then
-                            Select Case farrSummary(iUnits, 1)
-                                Case "250"
-                                    farrSummary(iUnits, 1) = ""
-                                    farrSummary(iUnits, 3) = "No Data"
-                                Case "251"
-                                    farrSummary(iUnits, 1) = ""
-                                    farrSummary(iUnits, 3) = "Unused"
-                                Case Else
-                                    farrSummary(iUnits, 1) = PSItoBAR(farrSummary(iUnits, 1), 2)
-                            End Select
+                        Select Case farrSummary(iUnits, 1)
+                            Case "250"
+                                farrSummary(iUnits, 1) = ""
+                                farrSummary(iUnits, 3) = "No Data"
+                            Case "251"
+                                farrSummary(iUnits, 1) = ""
+                                farrSummary(iUnits, 3) = "Unused"
+                            Case Else
+                                If fsgPressureUnit <> "PSI" Then farrSummary(iUnits, 1) = PSItoBAR(farrSummary(iUnits, 1), 2)
+                        End Select
 
-                            ' Column 2 must be numeric here, because CShort of text raises an
-                            ' error and jumps to ErrHand. Values above 249 are markers and are
-                            ' blanked rather than converted.
-                            If CShort(farrSummary(iUnits, 2)) > 249 Then
-                                farrSummary(iUnits, 2) = ""
-                            Else
-                                farrSummary(iUnits, 2) = PSItoBAR(farrSummary(iUnits, 2), 2)
-                            End If
+                        ' Column 2 must be numeric here, because CShort of text raises an
+                        ' error and jumps to ErrHand. Values above 249 are markers and are
+                        ' blanked rather than converted.
+                        If CShort(farrSummary(iUnits, 2)) > 249 Then
+                            farrSummary(iUnits, 2) = ""
+                        ElseIf fsgPressureUnit <> "PSI" Then
+                            farrSummary(iUnits, 2) = PSItoBAR(farrSummary(iUnits, 2), 2)
                         End If
 
                         ' CELL("filename") returns "path[book]sheet", so the text after "]" is the
@@ -892,7 +890,7 @@ Partial Friend Class frmMain
                         If Excel_Bas.ExcelRangeExists(fxlBook.Worksheets("Pos " & iUnits), "MAX_PRESSURE") Then
                             If fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value.ToString.Length > 0 Then
                                 If iMaxPressure = -999 Or iMaxPressure < fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value Then
-                                    iMaxPressure = Round(fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value)
+                                    iMaxPressure = fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value
                                 End If
                             End If
                         End If
@@ -935,6 +933,9 @@ Partial Friend Class frmMain
                     pg.LeftFooter = "Controlled Document; &D &T"
                     pg = Nothing
                 Next
+                ' The headers hold the picture now, so the .jpg and the empty file named before it go.
+                My.Computer.FileSystem.DeleteFile(sgTmp)
+                My.Computer.FileSystem.DeleteFile(IO.Path.ChangeExtension(sgTmp, Nothing))
                 For iUnits = 1 To fiMaxTyres
                     If farrAllTyres(iUnits) = True Then
                         With fxlSheet_Summary.Range("POS" & iUnits & "_NUMREADINGS")

@@ -268,11 +268,10 @@ Partial Friend Class frmMain
                     If farrAllTyres(iCounter1) Then
                         iCounter = iCounter + 1
                         With .Range(.Cells(i_flCurrRow, iSummaryCol), .Cells(i_flCurrRow + 9, iSummaryCol))
-                            ' Tyres 1 and 2 are counted against the front band edges (POS1). Every
-                            ' later tyre is counted against the rear edges (POS3). The choice uses
-                            ' the tyre index, while the column comes from the count of active
-                            ' tyres.
-                            If iCounter1 < 3 Then
+                            ' The first two active tyres are counted against the front band edges
+                            ' (POS1). Every later tyre is counted against the rear edges (POS3).
+                            ' The choice uses the count of active tyres, as the column does.
+                            If iCounter < 3 Then
                                 ' FREQUENCY is entered as one array over the ten band rows. Each
                                 ' cell counts the readings above the previous edge, up to and
                                 ' including its own edge. With edges 30 and 32, a reading of 31

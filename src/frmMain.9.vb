@@ -562,9 +562,8 @@ L_Err:
                     Else
                         'Not P/H/<CR><LF>, must be unexpected data
                         bBlockOK = False
-                        ' usLastStatus is always Nothing at this point, because the send step
-                        ' above clears it.
-                        If usLastStatus Is Nothing Then
+                        ' fBuffSize is -1 when nothing arrived; otherwise the reply is unexpected.
+                        If fBuffSize < 0 Then
                             io_sgMSG = "The 'data buffer' is empty. Aborting."
                         Else
                             io_sgMSG = "Unexpected data received from device. Aborting."
@@ -578,7 +577,7 @@ L_Err:
                         pkt0 = farrBuff(1)
                         ' A packet counter that differs from the expected one is answered with NAK
                         ' so the device re-sends. pkt advances only after a block passes its CRC.
-                        If pkt0 <> pkt Then
+                        If pkt0 <> (pkt And 255) Then
                             If iAttempt_BadData < iMaxAttempts Then
                                 iAttempt_BadData = (iAttempt_BadData + 1)
                                 usLastStatus = 21S   'Ask Device to re-send
@@ -644,9 +643,9 @@ L_Err:
                     If Len(io_sgMSG) = 0 Then io_sgMSG = "The Data Import failed"
                 End If
             End If
-            SendAndReceive(SerialPort1, CStr(18), True, True)
-            SendAndReceive(SerialPort1, CStr(18), True, True)
-            SendAndReceive(SerialPort1, CStr(18), True, True)
+            SendAndReceive(SerialPort1, Chr(CAN), True, True)
+            SendAndReceive(SerialPort1, Chr(CAN), True, True)
+            SendAndReceive(SerialPort1, Chr(CAN), True, True)
             MSComm.DiscardInBuffer()
             MSComm.Close()
 
@@ -654,7 +653,7 @@ L_Err:
             fiCommMode = 0
         End If
 
-        fsAP3.Close()
+        If Not fsAP3 Is Nothing Then fsAP3.Close()
 
         ' The interval is patched only after the writer is closed and only for a completed,
         ' uncancelled download.
@@ -662,11 +661,11 @@ L_Err:
             If Len(fsgInterval) > 0 Then
                 'Goto offset 1022 and put in the new interval value (1022 = LOW ORDER BYTE)
                 Dim arr1(0) As Byte
-                Dim fs As New FileStream(fsgImportFile, FileMode.OpenOrCreate, FileAccess.Write)
-                arr1(0) = CShort(fsgInterval)
-                ' The writer is opened without truncation, so only this single byte changes.
                 ' fsgInterval must convert to 0..255 to fit in a Byte; otherwise the error handler
-                ' runs and the function returns False.
+                ' runs, before the file is opened, and the function returns False.
+                arr1(0) = CShort(fsgInterval)
+                Dim fs As New FileStream(fsgImportFile, FileMode.OpenOrCreate, FileAccess.Write)
+                ' The writer is opened without truncation, so only this single byte changes.
                 fs.Position = 1022
                 fs.Write(arr1, 0, arr1.Length)
                 fs.Close()
@@ -680,6 +679,8 @@ L_Err:
 L_Err:
         ' After a trapped error the function returns its default value, False.
         Call gnErrWhere("DownloadToAP3File_SR()", Nothing, "")
+        If Not fsAP3 Is Nothing Then fsAP3.Close()
+        If Not MSComm Is Nothing Then MSComm.Close()
         Exit Function
         Resume
     End Function

@@ -60,7 +60,7 @@ Partial Friend Class frmMain
 	Private Const ENQ As Short = 5
 	Private Const ACK As Short = 6
 	Private Const CR As Short = 13
-	Private Const CAN As Short = 18
+	Private Const CAN As Short = 24
 	Private Const NAK As Short = 21
 	Private Const ESC As Short = 27
     ''' <summary>

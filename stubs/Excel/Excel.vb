@@ -49,6 +49,8 @@ Namespace Microsoft.Office.Interop.Excel
     Public Class Application
         ''' <summary>Path of the last workbook text file written (see the top of this file).</summary>
         Public Shared Property LastReportPath As String
+        ''' <summary>How many Excel applications the program has started (each would be a process).</summary>
+        Public Shared Property Started As Integer
         Private Shared iReports As Integer
         Friend iBooks As Integer
         Public ReadOnly Property Version As String = "16.0"
@@ -56,6 +58,10 @@ Namespace Microsoft.Office.Interop.Excel
         Public ReadOnly Property LanguageSettings As New LanguageSettings
         Public ReadOnly Property ActiveWindow As New Look
         Public ScreenUpdating As Boolean = True, DisplayAlerts As Boolean = True, Calculation As XlCalculation = XlCalculation.xlCalculationAutomatic
+
+        Public Sub New()
+            Started += 1
+        End Sub
 
         Public WriteOnly Property Visible As Boolean
             Set(value As Boolean)

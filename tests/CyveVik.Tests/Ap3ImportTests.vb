@@ -73,8 +73,10 @@ Public Class Ap3ImportTests
     <Fact>
     Public Sub MenuImportWritesTheReportWithCountsWarningsNoDataAndUnusedAndTheCsv()
         MakeAp3({3, 1}, arrTrip)
+        Dim iStarted As Integer = Excel.Application.Started
         Import("PSI", "C", True)
         Assert.EndsWith(": Import Complete.", Assert.Single(UI.Messages))
+        Assert.Equal(iStarted + 1, Excel.Application.Started)
 
         Dim d = Book()
         Assert.Equal({"Summary", "Pos 1", "Pos 2", "Pos 9"}, d.Keys)

@@ -159,6 +159,38 @@ Public Class DeviceTests
                     End Sub)
     End Sub
 
+    ' A device that gives no prompt, then (the test playing it) the date prompt but no menu to read the clock back from
+    <Fact>
+    Public Sub SetDateAndLoggingIntervalSayWhenTheDeviceDoesNotTakeThem()
+        StartPair()
+        Dim evDone As New ManualResetEventSlim
+        Dim tDevice As Tasks.Task = Tasks.Task.Run(Sub()
+                                                       Using sp As New SerialPort(PLAYER, 38400) With {.ReadTimeout = 60000}
+                                                           sp.Open()
+                                                           Do Until sp.ReadByte() = AscW("T")
+                                                           Loop
+                                                           Do Until sp.ReadByte() = AscW("T")
+                                                           Loop
+                                                           sp.Write("Enter YYMMDDHHMMSS" & vbCrLf)
+                                                           evDone.Wait(60000)
+                                                       End Using
+                                                   End Sub)
+        Thread.Sleep(500)
+        UI.WithForm(Sub(f)
+                        UsePort(f, SILENT)
+                        f.txtInterval.Text = "7"
+                        Dim arrArgs() As Object = {f.SerialPort1, ""}
+                        Assert.False(UI.CallPrivate(f, "SetLoggingInterval", arrArgs))
+                        Assert.Equal("The Logging Interval could not be set", arrArgs(1))
+                        For i As Integer = 1 To 2
+                            Assert.False(UI.CallPrivate(f, "SetDate", f.SerialPort1, False))
+                            Assert.Equal("The date and time could not be set", Said())
+                        Next
+                    End Sub)
+        evDone.Set()
+        tDevice.Wait()
+    End Sub
+
     <Fact>
     Public Sub EraseMemoryEmptiesTheReadings()
         StartDevice()

@@ -25,11 +25,11 @@ Public Class XmlImportTests
         Return $"<event type=""alert"" tstamp=""{t}"" usn=""10042-{n}"" tpos=""{iTyre}"" pres=""{iPres}"" ref=""100"" msg=""{sgMsg}""/>"
     End Function
 
-    ' TRUCK 12 (unit 1) runs 2 x 4 for two snapshots, then 2 x 2; TRAILER 7 (unit 2) runs 4 throughout.
+    ' TRUCK 12 (unit 1) runs 2 x 4 for two snapshots, then 2 x 2 (its tyre 4 then without data); TRAILER 7 (unit 2) runs 4 throughout.
     Private Shared ReadOnly TWO_UNITS As String = "<log dsn=""10042"">" &
         U(D1, 1, "24000000") & U(D1, 2, "40000000") & S(D1, 1, 1, 98, 23) & S(D1, 1, 6, 101, 24) & S(D1, 2, 4, 90, 22) & A(D1, 1, 3, 70, "Slow Leak") &
         U(D2, 1, "24600000") & U(D2, 2, "40000000") & S(D2, 1, 2, 99, 128) & S(D2, 1, 2, 97, 105) & A(D2, 2, 1, 120, "High Pressure") &
-        U(D3, 1, "22000000") & U(D3, 2, "40000000") & S(D3, 1, 3, 88, 21) & A(D3, 1, 4, 60, "Very Low Pressure") & S(D3, 2, 2, 91, 20) & "</log>"
+        U(D3, 1, "22000000") & U(D3, 2, "40000000") & S(D3, 1, 3, 88, 21) & S(D3, 1, 4, 250, 21) & A(D3, 1, 4, 60, "Very Low Pressure") & S(D3, 2, 2, 91, 20) & "</log>"
 
     ' Imports i_sgXml through the Import button; on the layouts screen, sets the units' choices (Nothing keeps the
     ' one shown) and clicks Import, or Cancel when none is given. Returns the workbook text files written.
@@ -79,9 +79,9 @@ Public Class XmlImportTests
         Assert.EndsWith(": Import Complete.", Assert.Single(UI.Messages))
         Assert.Equal(2, lstBooks.Count)
 
-        ' TRUCK 12 as 2 x 2: four positions, only the last snapshot's reading and warning
+        ' TRUCK 12 as 2 x 2: four positions, only the last snapshot's readings and warning, the no-data mark shown as such in PSI too
         Dim lst = Book(lstBooks(0), "A2 = Pressure Data Extract - Vehicle 'TRUCK 12', Monitor ID '10042'", "D6 = TRUCK 12 (10042-1) - 2 x 2",
-                       "D4 = 02/26/2016 08:00   to   02/26/2016 08:00", "B35 = 88", "D35 = 1", "F36 = 1", "A43 = 4", "C43 = Very Low Pressure", "D43 = 60", "B10 =  88", "D6 = 01000003")
+                       "D4 = 02/26/2016 08:00   to   02/26/2016 08:00", "B35 = 88", "D35 = 1", "F36 = 1", "B36 = ", "D36 = No Data", "A43 = 4", "C43 = Very Low Pressure", "D43 = 60", "B10 =  88", "D6 = 01000003")
         Assert.Equal({"Summary", "Pos 1", "Pos 2", "Pos 3", "Pos 4"}, lst.Where(Function(sg) sg.StartsWith("Sheet: ")).Select(Function(sg) sg.Substring(7)))
         Assert.DoesNotContain(lst, Function(sg) sg.Contains("Slow Leak") OrElse sg.Contains("B10 =  98") OrElse sg.Contains("High Pressure") OrElse sg.Contains("A44 = "))
 
