@@ -107,4 +107,8 @@ SaveSettings_error:
         End If
     End Sub
 
+    Private Sub chkPromptToErase_Disposed(ByVal sender As Object, ByVal e As System.EventArgs)
+
+    End Sub
+
 End Class
