@@ -79,13 +79,13 @@ Module Common
         (ByVal Locale As Integer, ByVal LCType As Integer, _
         ByVal lpLCData As String, ByVal cchData As Integer) As Integer
 
-    Public Function gnReplaceString(ByRef InputString_Renamed As String, ByRef SearchString As String, ByRef NewString As String) As String
+    Public Function gnReplaceString(ByRef InputString As String, ByRef SearchString As String, ByRef NewString As String) As String
         Dim Str As String = ""
         Dim StringStart As Integer
 
         ' An empty SearchString returns an empty string, not the input.
         If Len(SearchString) > 0 Then
-            Str = InputString_Renamed
+            Str = InputString
 
             ' vbBinaryCompare makes the match case-sensitive.
             StringStart = InStr(1, Str, SearchString, vbBinaryCompare)
@@ -341,27 +341,26 @@ GetLocaleInfo_Error:
         On Error GoTo CheckForNewVersion_error
 
         Dim nCounter As Integer = 0
-        Dim bgNewVer As String = ""
-        Dim bavVer() As String
-        Dim bctCurrVer() As Object = {My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.Revision}
-        Dim bgbDoneSearch As Boolean = False
+        Dim sgNewVer As String = ""
+        Dim arrNewVer() As String
+        Dim arrCurrVer() As Object = {My.Application.Info.Version.Major, My.Application.Info.Version.Minor, My.Application.Info.Version.Build, My.Application.Info.Version.Revision}
         Dim vResp As Microsoft.VisualBasic.MsgBoxResult
-        If GetLatestVersionNumber(bgNewVer) = True Then
-            bavVer = Split(bgNewVer, ".")
+        If GetLatestVersionNumber(sgNewVer) = True Then
+            arrNewVer = Split(sgNewVer, ".")
             ' Only indexes 0 to 2 are compared. The revision is shown but never decides the
             ' result.
             For nCounter = 0 To 2
-                Select Case CInt(bctCurrVer(nCounter))
-                    Case Is < CInt(bavVer(nCounter))
+                Select Case CInt(arrCurrVer(nCounter))
+                    Case Is < CInt(arrNewVer(nCounter))
                         vResp = MsgBox("There is a newer version of " & My.Application.Info.Title & " available for download." & vbNewLine & vbNewLine & _
                                vbTab & "Your Version: " & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Build & "." & My.Application.Info.Version.Revision & vbNewLine & _
-                               vbTab & "Latest Version: " & bgNewVer & vbNewLine & vbNewLine & _
+                               vbTab & "Latest Version: " & sgNewVer & vbNewLine & vbNewLine & _
                                "Please click OK to visit our website to download the latest version.", MsgBoxStyle.OkCancel + MsgBoxStyle.DefaultButton2, "Get Latest Version")
                         If vResp = MsgBoxResult.Ok Then
                             System.Diagnostics.Process.Start("http://" & gsgQUALALIA_WWWDOMAIN & "/harborfleet_pressureagent_download.html")
                         End If
                         Exit For
-                    Case Is > CInt(bavVer(nCounter))
+                    Case Is > CInt(arrNewVer(nCounter))
                         Exit Sub
                 End Select
             Next
@@ -392,15 +391,15 @@ CheckForNewVersion_error:
         oRequest.ReadWriteTimeout = 2000
         oRequest.Method = System.Net.WebRequestMethods.Http.Get
         ' These flags record what has been opened, so the error path closes only those objects.
-        Dim wbp_Response_bln As Boolean = False
-        Dim sys_strm_Reader_bln As Boolean = False
-        Dim io_strmRdr_bln As Boolean = False
+        Dim bResponseOpen As Boolean = False
+        Dim bStreamOpen As Boolean = False
+        Dim bReaderOpen As Boolean = False
         Dim oResponse As System.Net.WebResponse = oRequest.GetResponse()
-        wbp_Response_bln = True
+        bResponseOpen = True
         Dim rsStream As System.IO.Stream = oResponse.GetResponseStream
-        sys_strm_Reader_bln = True
+        bStreamOpen = True
         Dim srOut As System.IO.StreamReader = New System.IO.StreamReader(rsStream)
-        io_strmRdr_bln = True
+        bReaderOpen = True
         o_sgVerOrMsg = srOut.ReadToEnd
 
         If o_sgVerOrMsg.Length = 0 Then
@@ -409,17 +408,17 @@ CheckForNewVersion_error:
             GetLatestVersionNumber = True
         End If
 
-        If wbp_Response_bln Then oResponse.Close()
-        If sys_strm_Reader_bln Then rsStream.Close()
-        If io_strmRdr_bln Then srOut.Close()
+        If bResponseOpen Then oResponse.Close()
+        If bStreamOpen Then rsStream.Close()
+        If bReaderOpen Then srOut.Close()
         Exit Function
 
 GetLatestVersionNumber_Error:
         GetLatestVersionNumber = False
         o_sgVerOrMsg = "Errors occurred"
-        If wbp_Response_bln Then oResponse.Close()
-        If sys_strm_Reader_bln Then rsStream.Close()
-        If io_strmRdr_bln Then srOut.Close()
+        If bResponseOpen Then oResponse.Close()
+        If bStreamOpen Then rsStream.Close()
+        If bReaderOpen Then srOut.Close()
         Exit Function
         Resume
     End Function
@@ -438,11 +437,11 @@ GetLatestVersionNumber_Error:
         ' Boundary made from the current tick count in hex.
         Dim boundary As String = "---------------------------" & DateTime.Now.Ticks.ToString("x")
         ' Every part starts with CRLF, "--", the boundary and CRLF.
-        Dim boundaryBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(Convert.ToString(ControlChars.CrLf & "--") & boundary & ControlChars.CrLf)
+        Dim boundaryBytes As Byte() = System.Text.Encoding.ASCII.GetBytes(ControlChars.CrLf & "--" & boundary & ControlChars.CrLf)
 
         ' send.net HttpWebRequest
         Dim wr As HttpWebRequest = TryCast(WebRequest.Create(url), HttpWebRequest)
-        wr.ContentType = Convert.ToString("multipart/form-data; boundary=") & boundary
+        wr.ContentType = "multipart/form-data; boundary=" & boundary
         wr.Method = "POST"
         wr.KeepAlive = True
         wr.Credentials = System.Net.CredentialCache.DefaultCredentials
@@ -479,7 +478,7 @@ GetLatestVersionNumber_Error:
         End Using
 
         ' The trailing "--" after the boundary marks the end of the body.
-        Dim trailer As Byte() = System.Text.Encoding.ASCII.GetBytes(Convert.ToString(ControlChars.CrLf & "--") & boundary & "--" & ControlChars.CrLf)
+        Dim trailer As Byte() = System.Text.Encoding.ASCII.GetBytes(ControlChars.CrLf & "--" & boundary & "--" & ControlChars.CrLf)
         rs.Write(trailer, 0, trailer.Length)
         rs.Close()
 

@@ -1,10 +1,3 @@
-Imports CyveVik.clsChrono
-Imports CyveVik.clsSerial
-Imports CyveVik.clsXML
-Imports CyveVik.clsUtils
-Imports CyveVik.clsXLS
-Imports CyveVik.clsINI
-
 Imports System.ComponentModel
 Imports System.IO
 Imports System.IO.Ports
@@ -35,7 +28,7 @@ Partial Class frmMain
     Private flProgressSetPoint As Long = 0
 
     Private usCRC(0 To 255) As Integer
-    Private fiMaxTyres As Short = 34
+    Private fiMaxTyres As Short = MAX_TIRES_AP3
     Private farrAllTyres(0 To 40) As Boolean
     Private fiPosCount As Short = 0
     Private ALARM_HIGH_1 As Single = 1.24

@@ -22,9 +22,9 @@ Partial Class frmMain
 
 
 	Private Sub frmMain_Load(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Load
-		' Any runtime error jumps to GetGoing, skipping the remaining steps; sgWhere tells
+		' Any runtime error jumps to frmMain_Load_error, skipping the remaining steps; sgWhere tells
 		' gnErrWhere which step was reached.
-		On Error GoTo GetGoing
+		On Error GoTo frmMain_Load_error
 
 		Dim bData As Boolean
 		Dim sgWhere As String = "0"
@@ -39,7 +39,6 @@ Partial Class frmMain
 		' place.
 		lblDL_Industrial.Top = lblDL_PULSEandIndustrial.Top
 
-TryThis:
 		sgWhere = "1"
 		gsgVersion = My.Application.Info.Title & " v" & My.Application.Info.Version.Major & "." & My.Application.Info.Version.Minor & "." & My.Application.Info.Version.Build & "." & My.Application.Info.Version.Revision
 		Me.Text = gsgVersion
@@ -60,14 +59,12 @@ TryThis:
 
 		sgWhere = "4"
 
-TryThis1:
 		sgWhere = "5"
-		fiCommMode = 0
+		fiCommMode = COMM_NONE
 		fbEOT = False
 		lblStatus.Text = ""
 		lblStatus.Visible = False
 
-TryThis2:
 		sgWhere = "6"
 		' All panels sit at the welcome panel's location; the welcome panel is brought to front
 		' last, so it starts on top.
@@ -86,7 +83,6 @@ TryThis2:
 			SetMode("Settings")
 		End If
 
-TryEven:
 		sgWhere = "7"
 		sgWhere = "8"
 		Dim regkey As Microsoft.Win32.RegistryKey = My.Computer.Registry.LocalMachine.OpenSubKey("SOFTWARE\Tyre Database Systems\Settings", False)
@@ -130,7 +126,7 @@ NormalExit:
 		Call HgOFF(Me)
 		Exit Sub
 
-GetGoing:
+frmMain_Load_error:
 		Call HgOFF(Me)
 		gnErrWhere("frmMain_Load()", Nothing, sgWhere)
 		Exit Sub
@@ -155,9 +151,8 @@ GetGoing:
 	''' </summary>
 	Public Function Excel_Init(ByRef io_fxlApp As Excel.Application, ByRef io_fxlBook As Excel.Workbook) As Boolean
 
-		On Error GoTo TrouBle
+		On Error GoTo Excel_Init_error
 
-TryThis:
 		io_fxlApp = New Excel.Application
 		CultureInfoON(io_fxlApp)
 		' The comparison with 12 parses the string in the current culture, so "14.0" becomes
@@ -184,7 +179,7 @@ TryThis:
 ExitHere:
 		Exit Function
 
-TrouBle:
+Excel_Init_error:
 		Call gnErrWhere("Excel_Init()", Nothing, "")
 		Exit Function
 		Resume
