@@ -9,11 +9,8 @@ Partial Friend Class frmMain
 	Function GetLoggingInterval(i_MSComm As System.IO.Ports.SerialPort, Optional i_bRefetch As Boolean = True) As Boolean
 
 		On Error GoTo ErrorHandler
-		Dim fFUNCTION_RESULT As Boolean
-		Dim sgDateTime As String
 		Dim lPos1 As Short
 		Dim lPos2 As Short
-		Dim lngWA As Short
 		
 		Dim bResult As Boolean
 		Dim sgMSG As String
@@ -76,7 +73,6 @@ ErrorHandler:
 		Dim lPos As Short
 		
 		Dim sgMSG As String
-		Dim sgDateTemp As Date
 		
 		bResult = True
 		sgMSG = ""
@@ -98,8 +94,7 @@ ErrorHandler:
 				' The device reports a two-digit year, so the first two digits of the PC's current
 				' year are put in front of it. Month, day, hour, minute and second are read at
 				' offsets 4, 7, 10, 13 and 16, which skips the separators.
-				sgDateTemp = New Date(CInt(Mid(CStr(DatePart(DateInterval.Year, Now)), 1, 2) & Mid(sgDateTime, 1, 2)), CInt(Mid(sgDateTime, 4, 2)), CInt(Mid(sgDateTime, 7, 2)), CInt(Mid(sgDateTime, 10, 2)), CInt(Mid(sgDateTime, 13, 2)), CInt(Mid(sgDateTime, 16, 2)))
-				GetDateTime = sgDateTemp
+				GetDateTime = New Date(CInt(Mid(CStr(DatePart(DateInterval.Year, Now)), 1, 2) & Mid(sgDateTime, 1, 2)), CInt(Mid(sgDateTime, 4, 2)), CInt(Mid(sgDateTime, 7, 2)), CInt(Mid(sgDateTime, 10, 2)), CInt(Mid(sgDateTime, 13, 2)), CInt(Mid(sgDateTime, 16, 2)))
 			Else
 				bResult = False
 				sgMSG = "Unable to determine the current device Date and Time - ""Current system clock"" marker was not found"
@@ -118,7 +113,7 @@ ErrorHandler:
 		Resume 
 	End Function
 	
-	Function OpenPort(i_MSComm As System.IO.Ports.SerialPort, Optional ByRef i_sgMSG As String = "") As Boolean
+	Function OpenPort(i_MSComm As System.IO.Ports.SerialPort, Optional ByRef io_sgMSG As String = "") As Boolean
 		
 		
 		On Error GoTo ErrorHandler
@@ -142,10 +137,10 @@ ErrorHandler:
 ErrorHandler: 
 		' Only a caller passing Nothing gets a message box. Any other argument, including the
 		' default empty string, receives the text instead.
-		If i_sgMSG Is Nothing Then
+		If io_sgMSG Is Nothing Then
 			MsgBox("The PressurrePro device was not found. Please make sure it's properly connected to your PC and try again", MsgBoxStyle.Information, Me.Text)
 		Else
-			i_sgMSG = "The PressurrePro device was not found. Please make sure it's properly connected to your PC and try again"
+			io_sgMSG = "The PressurrePro device was not found. Please make sure it's properly connected to your PC and try again"
 		End If
 		
 		OpenPort = False
@@ -153,7 +148,7 @@ ErrorHandler:
 		Resume 
 	End Function
 	
-	Function SetToReadyMode(i_MSComm As System.IO.Ports.SerialPort, Optional ByRef i_sgMSG As String = "") As Boolean
+	Function SetToReadyMode(i_MSComm As System.IO.Ports.SerialPort, Optional ByRef io_sgMSG As String = "") As Boolean
 		
 		
 		On Error GoTo ErrorHandler
@@ -161,7 +156,7 @@ ErrorHandler:
 		Dim sgResult As String
 		
 		bResult = False
-		If OpenPort(i_MSComm, i_sgMSG) Then
+		If OpenPort(i_MSComm, io_sgMSG) Then
 			With i_MSComm
 				sgResult = SendAndReceive(i_MSComm, ControlChars.Cr)
 				' A "Ready." reply means the prompt was reached, and a second carriage return
@@ -206,7 +201,7 @@ ErrorHandler:
 		
 		On Error GoTo ErrorHandler
 		Dim arrBuff() As Byte
-		Dim lngWA As Long
+		Dim lIdx As Long
 		Dim sgResult As String
 		Dim lInputDelay As Integer
 		Dim lRetries As Short
@@ -247,10 +242,10 @@ ErrorHandler:
 					' Reading goes on until one pass gets no bytes and none are pending, so a
 					' reply that arrives in several chunks is collected whole.
 					Do While Not (arrBuff.Length = 0 And i_MSComm.BytesToRead = 0)
-						For lngWA = 0 To UBound(arrBuff)
+						For lIdx = 0 To UBound(arrBuff)
 							' Zero bytes are dropped so they never reach the returned text.
-							If arrBuff(lngWA) <> 0 Then
-								sgResult = sgResult & Chr(arrBuff(lngWA))
+							If arrBuff(lIdx) <> 0 Then
+								sgResult = sgResult & Chr(arrBuff(lIdx))
 							End If
 						Next 
 						ReDim arrBuff(i_MSComm.BytesToRead - 1)
@@ -269,11 +264,11 @@ ErrorHandler:
 				Else
 					' farrBuff holds 1029 bytes, indexes 0 to 1028. A longer reply raises an index
 					' error, and the handler then returns an empty string.
-					ReDim farrBuff(1028)
+					ReDim farrBuff(BUFF_SIZE)
 					fBuffSize = 0
 					Do While Not (arrBuff.Length = 0 And i_MSComm.BytesToRead = 0)
-						For lngWA = 0 To UBound(arrBuff)
-							farrBuff(fBuffSize) = arrBuff(lngWA)
+						For lIdx = 0 To UBound(arrBuff)
+							farrBuff(fBuffSize) = arrBuff(lIdx)
 							fBuffSize = fBuffSize + 1
 						Next 
 						
@@ -316,44 +311,44 @@ ErrorHandler:
 	Function CRC16test(ByRef B() As Byte) As Integer
 		
 		Dim B2(7) As Object
-		Dim CCrPloy As Integer
+		Dim iCRC As Integer
 		Dim BitNo As Short
-		Dim BRes As Short
+		Dim iByte As Short
 		Dim msb As Short
 		
 		For BitNo = 0 To 7
 			' B2 holds the single-bit masks 1, 2, 4 up to 128.
 			B2(BitNo) = 2 ^ BitNo
 		Next 
-		CCrPloy = &H0
+		iCRC = &H0
 		
 		Debug.Print("CRC16Test:")
 		For BitNo = 0 To B.Length - 1
-			BRes = B(BitNo)
+			iByte = B(BitNo)
 			For msb = 7 To 0 Step -1
-				If CBool(((CCrPloy And &H8000) = &H8000) Xor ((BRes And B2(msb)) = B2(msb))) Then
-					CCrPloy = (CCrPloy And &H7FFF) * 2
-					CCrPloy = CCrPloy Xor &H1021
+				If CBool(((iCRC And &H8000) = &H8000) Xor ((iByte And B2(msb)) = B2(msb))) Then
+					iCRC = (iCRC And &H7FFF) * 2
+					iCRC = iCRC Xor &H1021
 				Else
-					CCrPloy = (CCrPloy And &H7FFF) * 2
+					iCRC = (iCRC And &H7FFF) * 2
 				End If
 			Next 
 		Next 
-		CRC16test = CCrPloy
+		CRC16test = iCRC
 		
 	End Function
 	
 	Sub GetDeviceSettings(i_MSComm As System.IO.Ports.SerialPort)
 		
-		Dim sgDateTime As Date
+		Dim dDateTime As Date
 		
 		On Error GoTo ErrorHandler
 		
-		sgDateTime = Nothing
+		dDateTime = Nothing
 		fsgExtraStatus = GetExtraStatus(i_MSComm, False)
 		lblCurrentExtraStatus.Text = "Extra Status is currently " & fsgExtraStatus
-		sgDateTime = GetDateTime(i_MSComm, False)
-		lblCurrentDate.Text = "Current date is " & sgDateTime.ToString("g", gNewCulture) & " (click 'Test' to update)"
+		dDateTime = GetDateTime(i_MSComm, False)
+		lblCurrentDate.Text = "Current date is " & dDateTime.ToString("g", gNewCulture) & " (click 'Test' to update)"
 		Call GetLoggingInterval(i_MSComm, False)
 		lblCurrentLoggingInterval.Text = "0-99 minutes. Interval is currently " & fsgInterval & " minutes"
 		
@@ -372,8 +367,8 @@ ErrorHandler:
 		Dim bResult As Boolean
 		Dim sgResult As String
 		Dim lIdx As Integer
-		Dim sgCurrentDate As Date
-		Dim sgNewDate As Date
+		Dim dCurrentDate As Date
+		Dim dNewDate As Date
 		Dim lSecondsDiff As Long
 		Dim sgNewTime As String
 		Dim sgMSG As String
@@ -392,14 +387,14 @@ ErrorHandler:
 				Call SendAndReceive(i_MSComm, Mid(sgNewTime, lIdx, 1), True, True)
 				Sleep(50)
 			Next 
-			sgNewDate = New Date(CInt(Mid(CStr(DatePart(DateInterval.Year, Now)), 1, 2) & Mid(sgNewTime, 1, 2)), CInt(Mid(sgNewTime, 3, 2)), CInt(Mid(sgNewTime, 5, 2)), CInt(Mid(sgNewTime, 7, 2)), CInt(Mid(sgNewTime, 9, 2)), CInt(Mid(sgNewTime, 11, 2)))
+			dNewDate = New Date(CInt(Mid(CStr(DatePart(DateInterval.Year, Now)), 1, 2) & Mid(sgNewTime, 1, 2)), CInt(Mid(sgNewTime, 3, 2)), CInt(Mid(sgNewTime, 5, 2)), CInt(Mid(sgNewTime, 7, 2)), CInt(Mid(sgNewTime, 9, 2)), CInt(Mid(sgNewTime, 11, 2)))
 			
-			sgCurrentDate = Nothing
-			sgCurrentDate = GetDateTime(i_MSComm, True)
+			dCurrentDate = Nothing
+			dCurrentDate = GetDateTime(i_MSComm, True)
 			' The set is accepted only if the clock read back is 0 to 30 seconds after the time
 			' sent. A reading 12 seconds later counts as set; one 45 seconds later does not.
-			If sgCurrentDate >= sgNewDate Then
-				lSecondsDiff = DateDiff(DateInterval.Second, sgNewDate, sgCurrentDate)
+			If dCurrentDate >= dNewDate Then
+				lSecondsDiff = DateDiff(DateInterval.Second, dNewDate, dCurrentDate)
 				If lSecondsDiff < 0 Or lSecondsDiff > 30 Then
 					bResult = False
 					sgMSG = "The date and time could not be set"
@@ -513,10 +508,8 @@ ErrorHandler:
 		On Error GoTo ErrorHandler
 		
 		Dim bResult As Boolean
-		Dim sgSend As String
 		Dim lIdx As Integer
 		Dim sgResult As String
-		Dim lRefetchAttempts As Integer
 		Dim sgCurrentInterval As String
 		Dim sgNewInterval As String
 		
@@ -669,7 +662,6 @@ ErrorHandler:
 		On Error GoTo ErrorHandler
 		
 		Dim bResult As Boolean
-		Dim sgResult As String
 		Dim sgMSG As String
 		
 		sgMSG = ""
@@ -710,11 +702,8 @@ ErrorHandler:
 	
 	Private Sub cmdToggleExtraStatus_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles cmdToggleExtraStatus.Click
 		
-		Dim sgDateTime As Date
-		Dim sgDateTemp As Date
-		Dim lngWA As Long
 		Dim bResult As Boolean
-		Dim bResultEraseMemoryResult As Boolean
+		Dim bStepOK As Boolean
 		Dim sgResult As String
 		Dim sgMSG As String
 		
@@ -747,13 +736,13 @@ ErrorHandler:
 					' The memory is erased before the new status is sent, as the warning tells the
 					' user.
 					If MsgBox("Are you sure you want to set Extra Status to '" & sgResult & "'?" & vbCrLf & vbCrLf & "WARNING! This will erase all data currently stored on the device.", MsgBoxStyle.Question Or MsgBoxStyle.YesNo, Me.Text) = MsgBoxResult.Yes Then
-						bResultEraseMemoryResult = EraseMemory(SerialPort1)
-						If bResultEraseMemoryResult = False Then
+						bStepOK = EraseMemory(SerialPort1)
+						If bStepOK = False Then
 							bResult = False
 							sgMSG = "Problems occurred trying to erase the device's memory"
 						Else
-							bResultEraseMemoryResult = SetExtraStatus(SerialPort1, sgResult)
-							If bResultEraseMemoryResult Then
+							bStepOK = SetExtraStatus(SerialPort1, sgResult)
+							If bStepOK Then
 								sgMSG = "Extra Status Storage is now '" & sgResult & "'"
 								lblCurrentExtraStatus.Text = "Extra Status is currently " & sgResult
 							End If

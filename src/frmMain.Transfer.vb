@@ -374,32 +374,32 @@ Partial Friend Class frmMain
             If fsgXLVersion > 12 Then
                 ' Each farrAllData entry is a 2-D array indexed (row, column). Columns are 0 date,
                 ' 1 pressure, 2 temperature, 3 fault, 4 reference pressure and 5 signal.
-                farrAllData(i_iPosIndex)(io_lLineCount, 0S) = i_dDateTime
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_TIME) = i_dDateTime
             Else
-                farrAllData(i_iPosIndex)(io_lLineCount, 0S) = i_dDateTime.ToString("g")
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_TIME) = i_dDateTime.ToString("g")
             End If
 
             If fsgPressureUnit = "PSI" Then
-                farrAllData(i_iPosIndex)(io_lLineCount, 1S) = i_sgPressure
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_PRESSURE) = i_sgPressure
             Else
                 ' Any unit other than "PSI" is converted to bar with 2 decimals. An empty pressure
                 ' reaches the converter unchanged.
-                farrAllData(i_iPosIndex)(io_lLineCount, 1S) = PSItoBAR(i_sgPressure, 2)
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_PRESSURE) = PSItoBAR(i_sgPressure, 2)
             End If
             If fsgTempUnit = "Convert C to F" Then
-                farrAllData(i_iPosIndex)(io_lLineCount, 2S) = DegreesCtoF(sgTemp, 0)
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_TEMP) = DegreesCtoF(sgTemp, 0)
             ElseIf fsgTempUnit = "Convert F to C" Then
-                farrAllData(i_iPosIndex)(io_lLineCount, 2S) = DegreesFtoC(sgTemp, 0)
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_TEMP) = DegreesFtoC(sgTemp, 0)
             Else
-                farrAllData(i_iPosIndex)(io_lLineCount, 2S) = sgTemp
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_TEMP) = sgTemp
             End If
-            farrAllData(i_iPosIndex)(io_lLineCount, 3S) = i_sgFault
+            farrAllData(i_iPosIndex)(io_lLineCount, IX_FAULT) = i_sgFault
             If fsgPressureUnit = "PSI" Then
-                farrAllData(i_iPosIndex)(io_lLineCount, 4S) = Trim(i_sgRefPress)
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_REFPRESS) = Trim(i_sgRefPress)
             Else
-                farrAllData(i_iPosIndex)(io_lLineCount, 4S) = PSItoBAR(Trim(i_sgRefPress), 2)
+                farrAllData(i_iPosIndex)(io_lLineCount, IX_REFPRESS) = PSItoBAR(Trim(i_sgRefPress), 2)
             End If
-            farrAllData(i_iPosIndex)(io_lLineCount, 5S) = Trim(i_sgSignal)
+            farrAllData(i_iPosIndex)(io_lLineCount, IX_SIGNAL) = Trim(i_sgSignal)
             ' The row count advances only for stored lines. The caller must pass the same variable
             ' for the next line.
             io_lLineCount = (io_lLineCount + 1)
@@ -485,7 +485,7 @@ L_Err:
 
         fvPacketBuffer = DBNull.Value
         ' The buffer spans indexes 0..1028, which is one full packet including the header and CRC.
-        ReDim farrBuff(1028)
+        ReDim farrBuff(BUFF_SIZE)
 
         'Zero Based
         fBuffSize = 0
@@ -536,21 +536,21 @@ L_Err:
 
                 ' This reduces to fBuffSize = 0 with a first byte other than EOT (4). A single
                 ' non-EOT byte counts as "no data" and is answered with NAK.
-                If fBuffSize <> 1028 And (fBuffSize = 0 And farrBuff(0) <> &H4) Then
+                If fBuffSize <> BUFF_SIZE And (fBuffSize = 0 And farrBuff(0) <> EOT) Then
                     If iAttempt_NoData < iMaxAttempts Then
                         iAttempt_NoData = (iAttempt_NoData + 1)
-                        usLastStatus = 21S   'NAK
+                        usLastStatus = NAK
                     Else
-                        usLastStatus = 21S   'NAK
+                        usLastStatus = NAK
                         fbEOT = True
                         bBlockOK = False
                         io_sgMSG = "No data received from device. Retried " & iAttempt_NoData & " times. Aborting"
                     End If
                 Else
                     'Device sent in the EOT to shutdown the Xmission??
-                    If farrBuff(0) = &H4 Then
+                    If farrBuff(0) = EOT Then
                         fbEOT = True
-                        usLastStatus = 6S   'ACK
+                        usLastStatus = ACK
                     ElseIf farrBuff(0) = 1 Or farrBuff(0) = 2 Then
                         'THIS packet was a Prompt/S.E.R. status - For downloading only (SPECIAL CASE - Single Byte)
                         fiTimeout = 1000    'Allow LESS time
@@ -558,7 +558,7 @@ L_Err:
                     ElseIf fBuffSize = 1 And farrBuff(0) = Asc(vbCr) And farrBuff(1) = Asc(vbLf) Then
                         'Is just a Carriage Return/ Line Feed - exit loop
                         fbEOT = True
-                        usLastStatus = 6S   'ACK
+                        usLastStatus = ACK
                     Else
                         'Not P/H/<CR><LF>, must be unexpected data
                         bBlockOK = False
@@ -580,9 +580,9 @@ L_Err:
                         If pkt0 <> (pkt And 255) Then
                             If iAttempt_BadData < iMaxAttempts Then
                                 iAttempt_BadData = (iAttempt_BadData + 1)
-                                usLastStatus = 21S   'Ask Device to re-send
+                                usLastStatus = NAK   'Ask Device to re-send
                             Else
-                                usLastStatus = 21S   'NAK
+                                usLastStatus = NAK
                                 fbEOT = True
                                 bBlockOK = False
                                 io_sgMSG = "Unexpected data packet received from device. Retried " & iAttempt_BadData & " times. Aborting."
@@ -615,13 +615,13 @@ L_Err:
                                 iAttempt_BadCRC = 0   'Reset CRC error retries
                                 iAttempt_BadData = 0  'Reset data import retries
 
-                                usLastStatus = 6S   'ACK
+                                usLastStatus = ACK
                             Else
                                 If iAttempt_BadCRC < iMaxAttempts Then
                                     iAttempt_BadCRC = (iAttempt_BadCRC + 1)
-                                    usLastStatus = 21S   'NAK
+                                    usLastStatus = NAK
                                 Else
-                                    usLastStatus = 21S   'NAK
+                                    usLastStatus = NAK
                                     fbEOT = True
                                     bBlockOK = False
                                     io_sgMSG = "Data integrity check failed " & iAttempt_BadCRC & " times. Aborting!"
@@ -636,7 +636,7 @@ L_Err:
                 ' A final ACK goes out only on a clean end of transmission. Any other exit without
                 ' a message gets the generic one.
                 If bBlockOK And fbEOT Then
-                    usLastStatus = 6S  'Ack last data
+                    usLastStatus = ACK  'Ack last data
                     SendAndReceive(SerialPort1, Chr(usLastStatus), False, True)
                 Else
                     bBlockOK = False
@@ -650,7 +650,7 @@ L_Err:
             MSComm.Close()
 
             ' Mode 0 marks the port as closed. InitializeDevice sets mode 1 again.
-            fiCommMode = 0
+            fiCommMode = COMM_NONE
         End If
 
         If Not fsAP3 Is Nothing Then fsAP3.Close()
@@ -684,24 +684,24 @@ L_Err:
         Exit Function
         Resume
     End Function
-    Public Function InitializeDevice(ByVal i_MSComm As SerialPort, Optional ByRef i_sgMSG As String = "") As Boolean
+    Public Function InitializeDevice(ByVal i_MSComm As SerialPort, Optional ByRef io_sgMSG As String = "") As Boolean
         On Error GoTo L_Error
 
         ' An empty port selection fails at once without touching the serial port.
         If Not (cboCommPort.Text = "") Then
             'Try Mode 1 Now. If does not work, Abort with messageToUSER
-            InitializeDevice = SetToReadyMode(i_MSComm, i_sgMSG)
+            InitializeDevice = SetToReadyMode(i_MSComm, io_sgMSG)
             If InitializeDevice = True Then
-                fiCommMode = 1
+                fiCommMode = COMM_READY
             Else
-                fiCommMode = 0
+                fiCommMode = COMM_NONE
                 ' A message set by SetToReadyMode is kept. The generic text is used only when none
                 ' was given.
-                If Len(i_sgMSG) = 0 Then i_sgMSG = "Unable to properly initialize the ZenteNor device"
+                If Len(io_sgMSG) = 0 Then io_sgMSG = "Unable to properly initialize the ZenteNor device"
             End If
         Else
             InitializeDevice = False
-            i_sgMSG = "Unable to initialize the device (No COM port specified). Please specify the COM Port in the Settings"
+            io_sgMSG = "Unable to initialize the device (No COM port specified). Please specify the COM Port in the Settings"
         End If
 
         Exit Function
@@ -713,7 +713,7 @@ L_Error:
         On Error GoTo L_Err
         GetExtraStatus = ""
         Dim bBlockOK As Boolean
-        Dim iStart, iLen As Short
+        Dim iStart, iEnd As Short
         Dim sgMSG As String = ""
 
         bBlockOK = True
@@ -730,11 +730,11 @@ L_Error:
             iStart = InStr(fsgDeviceMenu, "Extra Status Storage is ")
             If iStart > 0 Then
                 iStart = iStart + Len("Extra Status Storage is ")
-                ' iLen holds the position of the CR, not a length. For "...is ON" followed by CR,
+                ' iEnd holds the position of the CR. For "...is ON" followed by CR,
                 ' the CR sits at iStart + 2, so Mid returns "ON".
-                iLen = InStr(iStart, fsgDeviceMenu, vbCr)
-                If iLen > 0 Then
-                    GetExtraStatus = Trim(Mid(fsgDeviceMenu, iStart, iLen - iStart))
+                iEnd = InStr(iStart, fsgDeviceMenu, vbCr)
+                If iEnd > 0 Then
+                    GetExtraStatus = Trim(Mid(fsgDeviceMenu, iStart, iEnd - iStart))
                 Else
                     sgMSG = "Unable to determine current Extra Status. Setting not found"
                 End If
