@@ -201,7 +201,7 @@ L0:
     On Error GoTo L0
     With i_xlRange.Interior
       .ColorIndex = i_iBackgroundColourIndex          ' Background
-      .Pattern = Excel.Constants.xlBoth           ' So "pattern colour and colour" is valid.
+      .Pattern = Excel.XlPattern.xlPatternSolid           ' So "pattern colour and colour" is valid.
     End With
 
     With i_xlRange.Font
@@ -244,7 +244,7 @@ L0:
     On Error GoTo L0
     With i_xlRange.Interior
       .ColorIndex = i_iBackgroundColourIndex          ' Background
-      .Pattern = Excel.Constants.xlBoth           ' So "pattern colour and colour" is valid.
+      .Pattern = Excel.XlPattern.xlPatternSolid           ' So "pattern colour and colour" is valid.
     End With
 
     With i_xlRange.Font

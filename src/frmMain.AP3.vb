@@ -41,7 +41,7 @@ Partial Friend Class frmMain
         If Not bResult Then
             io_sgMSG = "The file '" & fsgImportFile & "' is not an AP3 data file (no header or no position in use). Unable to continue."
         Else
-            _monitorId = Trim(fEncoding.GetString(arrHdr, 0, 5))
+            fsgMonitorID = Trim(fEncoding.GetString(arrHdr, 0, 5))
             fsgVehID = Trim(fEncoding.GetString(arrHdr, 10, 16))
             For i = 1 To MAX_TIRES_AP3
                 farrSensorIDs(i) = BitConverter.ToString(arrHdr, 22 + 4 * i, 4).Replace("-", "")
@@ -75,12 +75,12 @@ Partial Friend Class frmMain
                         iRF = arrRec(iOfs + 4)
                         iOfs += TIREWORDS
 
-                        bResult = WriteCSVLine(_monitorId, CStr(arrRec(1)), CStr(arrRec(2)), CShort(arrRec(0)), dDate.ToString("HH:mm:ss"), farrSensorIDs(iPos), CStr(iPos), StrPad(CStr(iPress), " ", 3, True), iTemp, CStr(iRef), CStr(iFault), IIf(iRF = 255, "", CStr(iRF)), io_sgMSG) _
-                            AndAlso WriteExcelLine(lLineCount(iPos), _monitorId, dDate, farrSensorIDs(iPos), CStr(iPos), CStr(iPress), iTemp, CStr(iRef), IIf(iFault = 0, "", CStr(iFault)), IIf(iRF = 255, "", CStr(iRF)), iPos)
+                        bResult = WriteCSVLine(fsgMonitorID, CStr(arrRec(1)), CStr(arrRec(2)), CShort(arrRec(0)), dDate.ToString("HH:mm:ss"), farrSensorIDs(iPos), CStr(iPos), StrPad(CStr(iPress), " ", 3, True), iTemp, CStr(iRef), CStr(iFault), IIf(iRF = 255, "", CStr(iRF)), io_sgMSG) _
+                            AndAlso WriteExcelLine(lLineCount(iPos), fsgMonitorID, dDate, farrSensorIDs(iPos), CStr(iPos), CStr(iPress), iTemp, CStr(iRef), IIf(iFault = 0, "", CStr(iFault)), IIf(iRF = 255, "", CStr(iRF)), iPos)
 
                         'Summary figures: pressures in PSI (Excel_SummarySheet converts them), counts, RF sum and count
                         If iRef > 0 And iRef < 250 Then farrSummary(iPos, IX_SUMMARY_REFPRESSURE) = iRef
-                        If iPress = 250 Or iPress = 254 Then farrSummary(iPos, IX_NUMMISSEDREADINGS) += 1
+                        If iPress = 250 Or iPress = 254 Then farrSummary(iPos, IX_SUMMARY_NUMMISSEDREADINGS) += 1
                         If iTemp < 250 And iTemp > ALARM_HIGHTEMP Then farrSummary(iPos, IX_SUMMARY_NUMHIGHTEMP) += 1
                         If iRF <> 255 Then
                             farrSummary(iPos, IX_SUMMARY_RFSTRENGTH) += iRF
@@ -158,7 +158,7 @@ ErrorHandler:
 
         With fxlSheet_Data
             Excel_Bas.SetWorksheetHeader(fxlSheet_Data, .Range(.Cells(1, 1), .Cells(1, TITLE_COLS)), "Pressure Data - Pos " & i_iPos, 2, 49)
-            colParams.Add("Monitor ID", _monitorId, "", Nothing)
+            colParams.Add("Monitor ID", fsgMonitorID, "", Nothing)
             colParams.Add("Vehicle ID", fsgVehID, "", Nothing)
             colParams.Add("Sensor ID", farrSensorIDs(i_iPos), "", Nothing)
             Excel_Bas.AddParamsToWorksheet(fxlSheet_Data, colParams, PARAM_ROW_START, 3, 8)

@@ -187,9 +187,7 @@ Partial Friend Class frmMain
 ' The chart may already have been added to the sheet and is left there partly formatted.
 MelteFenMods_CreateChart_ERROR:
 
-        Dim sErrWhere As String = "MelteFenMods_CreateChart()"
-
-        Call gnErrWhere(sErrWhere, Nothing, "")
+        Call gnErrWhere("MelteFenMods_CreateChart()", Nothing, "")
         Exit Sub
 
 
@@ -207,14 +205,14 @@ MelteFenMods_CreateChart_ERROR:
             ' The header row spans i_iPosCount + 3 columns: the positions plus three unused gaps.
             xlRange = .Range(.Cells(i_flCurrRow, i_iCurrCol), .Cells(i_flCurrRow, i_iCurrCol + i_iPosCount + 2))
             j = 0
-            Dim jBeforeIncrement As Short = 0
+            Dim iActiveCount As Short = 0
             ' Layout for four active positions: header columns 2, 3, 6, 7. Columns 1, 4 and 5 get
             ' no header, and columns 1 and 5 are the rear and front table anchors.
             For i = 1 To fiMaxTyres Step 1
                 If farrAllTyres(i) Then
                     j += 1
-                    jBeforeIncrement += 1
-                    Select Case jBeforeIncrement
+                    iActiveCount += 1
+                    Select Case iActiveCount
                         Case 1
                             ' The output is assigned only when the caller passes a non-Nothing
                             ' range, so a placeholder range must be passed in to receive the
@@ -243,7 +241,7 @@ MelteFenMods_CreateChart_ERROR:
             Next i
             xlRange.Font.Bold = True
             xlRange.Interior.Color = RGB(217, 217, 217)  'light grey column heading back
-            xlRange.Interior.Pattern = Excel.Constants.xlBoth
+            xlRange.Interior.Pattern = Excel.XlPattern.xlPatternSolid
 
             'light grey borders
             xlRange.Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
@@ -269,9 +267,7 @@ MelteFenMods_CreateChart_ERROR:
 
 MelteFenMods_PosHeaders_Error:
 
-        Dim sErrWhere As String = "MelteFenMods_PosHeaders()"
-
-        Call gnErrWhere(sErrWhere, Nothing, "")
+        Call gnErrWhere("MelteFenMods_PosHeaders()", Nothing, "")
     End Sub
 
     ''' <summary>
@@ -303,9 +299,7 @@ MelteFenMods_PosHeaders_Error:
 
 FormatColumnBorders_Error:
 
-        Dim sErrWhere As String = "FormatColumnBorders()"
-
-        Call gnErrWhere(sErrWhere, Nothing, "")
+        Call gnErrWhere("FormatColumnBorders()", Nothing, "")
     End Sub
 
     Public Sub FormatColumnTitles(ByVal i_xlRange As Excel.Range, Optional ByVal i_arrValues As Object = Nothing)
@@ -327,16 +321,14 @@ FormatColumnBorders_Error:
         xlRange.Borders.Weight = Excel.XlBorderWeight.xlThin
         xlRange.Borders.ColorIndex = 16
         xlRange.Interior.Color = RGB(217, 217, 217)  'light grey column heading back
-        xlRange.Interior.Pattern = Excel.Constants.xlBoth
+        xlRange.Interior.Pattern = Excel.XlPattern.xlPatternSolid
         xlRange = Nothing
 
         Exit Sub
 
 FormatColumnTitles_Error:
 
-        Dim sErrWhere As String = "FormatColumnTitles()"
-
-        Call gnErrWhere(sErrWhere, Nothing, "")
+        Call gnErrWhere("FormatColumnTitles()", Nothing, "")
     End Sub
 
     ''' <summary>
@@ -381,7 +373,7 @@ StrPad_Error:
     ''' </summary>
     Public Function doTyres(ByRef i_fs As FileStream, ByRef io_iPositions As Short) As Boolean
         Dim bContinue As Boolean
-        Dim bCarry As Byte
+        Dim iByteIndex As Byte
         Dim iBit As Short
         Dim iByte As Short
         Dim bTyreByte As Byte
@@ -395,7 +387,7 @@ StrPad_Error:
         ' Index 0 exists after this, so the first position is stored without resizing.
         ReDim farrPositionIDs(0)
 
-        For bCarry = 0 To 4
+        For iByteIndex = 0 To 4
             ' get a byte from the file
             If Not ReadFile(i_fs, bTyreByte) Then
                 doTyres = False
@@ -408,7 +400,7 @@ StrPad_Error:
 
             ' Start of this byte's block of 8 positions; it is incremented before each bit is
             ' tested.
-            iBit = bCarry << 3
+            iBit = iByteIndex << 3
             While iByte <> 0
                 ' increment to next bit
                 iBit = iBit + 1
@@ -425,16 +417,14 @@ StrPad_Error:
                 ' shift along 1 bit
                 iByte = iByte >> 1
             End While
-        Next bCarry
+        Next iByteIndex
 
         doTyres = bContinue
         Exit Function
 
 doTyres_Error:
 
-        Dim sErrWhere As String = "doTyres()"
-
-        Call gnErrWhere(sErrWhere, Nothing, "")
+        Call gnErrWhere("doTyres()", Nothing, "")
 
         ' On an error the count is reset to 0, but farrAllTyres entries already set stay True.
         io_iPositions = 0

@@ -51,7 +51,7 @@ Partial Class frmMain
     Private fiPressCol As Short = 0
     Private fiRefPressCol As Short = 0
     Private fsgExcelDateFormat As String = ""
-    Private _monitorId As String = ""
+    Private fsgMonitorID As String = ""
     Private fsgVehID As String = ""
 
 

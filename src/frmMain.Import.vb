@@ -1,12 +1,9 @@
 Imports CyveVik.Common
-Imports CyveVik.Globals
 
 Imports System.IO
 Imports System.IO.Ports
 Imports System.Threading
 
-Imports SHDocVw.ShellWindowTypeConstants
-Imports Shell32
 Imports System.Xml
 Imports System.Globalization
 
@@ -116,8 +113,8 @@ Partial Friend Class frmMain
                     If fbBtnApplyXMLLayoutClicked = False Then
 
                         'Validate the file and its data
-                        WriteToLog("Calling ImportXML_ValidateNew_1()")
-                        bResult = ImportXML_ValidateNew_1(fsgImportFile, sgError)
+                        WriteToLog("Calling ImportXML_Validate()")
+                        bResult = ImportXML_Validate(fsgImportFile, sgError)
                     Else
                         'Perform the import
                         WriteToLog("Calling ImportXmlFile()")
@@ -263,7 +260,7 @@ ErrorHandler:
         ' The checkbox is read once at the start, so changing it during a download has no effect
         ' on this run.
         Dim bSyncDate As Boolean = chkSyncDateAfterDownloadOrErase.Checked
-        Dim bResult2 As Boolean
+        Dim bErased As Boolean
         Dim bStop As Boolean = False
         Dim sgProgress As String = "0"
 
@@ -448,8 +445,8 @@ ErrorHandler:
                         sgProgress = "22"
                         If fbCancelDownload = False And MsgBox("Download complete." & vbNewLine & vbNewLine & "Do you want to erase the device's memory?", MsgBoxStyle.YesNo + MsgBoxStyle.Question, Text) = MsgBoxResult.Yes Then
                             sgProgress = "23"
-                            bResult2 = EraseMemory(SerialPort1)
-                            If bResult2 Then
+                            bErased = EraseMemory(SerialPort1)
+                            If bErased Then
                                 sgProgress = "24"
                                 ' A successful erase turns off the date sync that would otherwise
                                 ' follow.
@@ -561,9 +558,9 @@ ErrorHandler:
         Dim bResult As Boolean = True
 
         ' Indices run from 0 to 40, which gives 41 slots.
-        Dim colIgnore(40) As Integer '40 tyres max
+        Dim lLineCount(40) As Integer '40 tyres max
 
-        Dim iNumAlerts As Integer
+        Dim iNumSnapshots As Integer
         Dim iProcessedVehPos As Short = 0
 
         Dim sgLayout As String = ""
@@ -574,9 +571,9 @@ ErrorHandler:
         Dim bProcessVehPos As Boolean = False
         Dim sgTempOffset As String
 
-        Dim bCheckUnitElement As Boolean = False
-        Dim bCheckSensElement As Boolean = False
-        Dim bCheckAlertElement As Boolean = False
+        Dim bSkipUnit As Boolean = False
+        Dim bSkipSens As Boolean = False
+        Dim bSkipAlert As Boolean = False
 
         Try
             'Tracks the number of alerts (for debugging purposes)
@@ -606,14 +603,14 @@ ErrorHandler:
 
                 If bResult = True And fbCancelDownload = False Then
                     'Ignore all tyres which are not yet defined
-                    For iTemp = 0 To UBound(colIgnore)
-                        colIgnore(iTemp) = 0
+                    For iTemp = 0 To UBound(lLineCount)
+                        lLineCount(iTemp) = 0
                     Next
                 End If
 
                 If bResult = True And fbCancelDownload = False Then
 
-                    bResult = ImportXML_ProcessLayoutNew_4(io_sgMSG, XMLLayoutsItem)
+                    bResult = ImportXML_ProcessLayout(io_sgMSG, XMLLayoutsItem)
 
                 End If
 
@@ -626,7 +623,7 @@ ErrorHandler:
                     End With
 
                     'Track the current Monitor's device ID (DSN)
-                    _monitorId = XMLLayoutsItem.UnitSN.Split("-")(0)
+                    fsgMonitorID = XMLLayoutsItem.UnitSN.Split("-")(0)
 
                     'Code Reuse - Set up the spreadsheet
                     bResult = Excel_Init(fxlApp, fxlBook)
@@ -638,7 +635,7 @@ ErrorHandler:
 
                     If bResult = True And fbCancelDownload = False Then
 
-                        bCheckUnitElement = False
+                        bSkipUnit = False
 
                         'Start the import process
                         lblStatus.Text = "Downloading data ..."
@@ -659,16 +656,16 @@ ErrorHandler:
                                 Case "snapshot_start"
 
                                     'Debugging element, not required
-                                    iNumAlerts += 1
+                                    iNumSnapshots += 1
 
                                 Case "unit"
                                     'NOTE: The unit element does NOT have a meta node
 
                                     'we only process the snapshot if the current unit SN matches the unit's SN in the last unit type event that precedes it time wise
-                                    bCheckUnitElement = False
-                                    bResult = ImportXMLFile_CheckNode(elem, bCheckUnitElement, io_sgMSG, XMLLayoutsItem)
+                                    bSkipUnit = False
+                                    bResult = ImportXMLFile_CheckNode(elem, bSkipUnit, io_sgMSG, XMLLayoutsItem)
 
-                                    If bCheckUnitElement = False Then
+                                    If bSkipUnit = False Then
 
                                         If bResult = True And fbCancelDownload = False Then
 
@@ -677,7 +674,7 @@ ErrorHandler:
                                             ' exported.
                                             If elem.Attributes("usn").Value = XMLLayoutsItem.UnitSN And elem.Attributes("layout").Value = XMLLayoutsItem.RawLayout Then
 
-                                                bResult = ImportXMLFile_ProcessNode(elem, dElemTimestamp, iVehPos, colIgnore, io_sgMSG)
+                                                bResult = ImportXMLFile_ProcessNode(elem, dElemTimestamp, iVehPos, lLineCount, io_sgMSG)
 
                                             End If
 
@@ -688,22 +685,22 @@ ErrorHandler:
                                 Case "sens"
 
                                     'we're searching for blank data, so we don't want to process any sensor reading which actually HAS data, we want blank only
-                                    bCheckSensElement = False
-                                    If bCheckUnitElement = False Then
+                                    bSkipSens = False
+                                    If bSkipUnit = False Then
                                         If bResult = True And fbCancelDownload = False Then
-                                            bResult = ImportXMLFile_CheckNode(elem, bCheckSensElement, io_sgMSG, XMLLayoutsItem)
+                                            bResult = ImportXMLFile_CheckNode(elem, bSkipSens, io_sgMSG, XMLLayoutsItem)
 
                                         End If
                                     End If
 
                                     'we only process the snapshot if the current unit SN matches the unit's SN in the last unit type event that precedes it time wise
-                                    If bCheckUnitElement = False And bCheckSensElement = False Then
+                                    If bSkipUnit = False And bSkipSens = False Then
                                         If bResult = True And fbCancelDownload = False Then
 
                                             'within sens, we only process nodes which are "blank" (aka no temp or pressure)
                                             If elem.Attributes("pres").Value <> "255" And elem.Attributes("temp").Value <> sgTempOffset And elem.Attributes("age").Value <> "255" Then
 
-                                                bResult = ImportXMLFile_ProcessNode(elem, dElemTimestamp, iVehPos, colIgnore, io_sgMSG)
+                                                bResult = ImportXMLFile_ProcessNode(elem, dElemTimestamp, iVehPos, lLineCount, io_sgMSG)
 
                                             End If
                                         End If
@@ -713,16 +710,16 @@ ErrorHandler:
 
                                     'alert nodes do not share the same meta nodes we have seen with unit and sens, thus we do a bit of a work around
                                     'which is why the check node also processes the node, so we modify ProcessNode to handle alert nodes
-                                    bCheckAlertElement = False
-                                    If bCheckUnitElement = False Then
+                                    bSkipAlert = False
+                                    If bSkipUnit = False Then
                                         If bResult = True And fbCancelDownload = False Then
 
-                                            bResult = ImportXMLFile_CheckNode(elem, bCheckAlertElement, io_sgMSG, XMLLayoutsItem)
+                                            bResult = ImportXMLFile_CheckNode(elem, bSkipAlert, io_sgMSG, XMLLayoutsItem)
 
                                             'NOTE: We process alert reading here because the Hex Flags in their meta node determine which bit to flag as having been read...
                                             'Unless the Token ID matched the alert... so in this case we should skip this
-                                            If bCheckAlertElement = False Then
-                                                bResult = ImportXMLFile_ProcessNode(elem, dElemTimestamp, iVehPos, colIgnore, io_sgMSG)
+                                            If bSkipAlert = False Then
+                                                bResult = ImportXMLFile_ProcessNode(elem, dElemTimestamp, iVehPos, lLineCount, io_sgMSG)
 
                                             End If
 
@@ -761,7 +758,7 @@ ErrorHandler:
 
                                 'Note: Only some formatting is performed here
                                 'sheet values and sheet list formats are performed in the Excel_SummarySheet
-                                bResult = Excel_SetPositionDataAndFormat(iProcessedVehPos, iVehPos, colIgnore, io_sgMSG)
+                                bResult = Excel_SetPositionDataAndFormat(iProcessedVehPos, iVehPos, lLineCount, io_sgMSG)
 
                                 If bResult = False OrElse fbCancelDownload = True Then
                                     Exit For
@@ -778,7 +775,7 @@ ErrorHandler:
 
                         ' The summary sheet is written once per layout, after all its position
                         ' sheets exist.
-                        bResult = Excel_SummarySheet(False, -1, colIgnore, iProcessedVehPos, XMLLayoutsItem.UnitID, XMLLayoutsItem.UnitSN)
+                        bResult = Excel_SummarySheet(False, -1, lLineCount, iProcessedVehPos, XMLLayoutsItem.UnitID, XMLLayoutsItem.UnitSN)
 
                     End If
 
@@ -878,12 +875,12 @@ ErrorHandler:
         'Check if data file is valid
         elemList = doc.GetElementsByTagName("log")
 
-        ' This requires exactly one log element with a non-empty dsn. It sets _monitorId, which
+        ' This requires exactly one log element with a non-empty dsn. It sets fsgMonitorID, which
         ' ImportXML_FindAllLayoutsOLD needs to match usn prefixes.
         If elemList.Count = 1 Then
             If Not elemList.Item(0).Attributes("dsn") Is Nothing Then
-                _monitorId = elemList.Item(0).Attributes("dsn").Value
-                If _monitorId.Length = 0 Then
+                fsgMonitorID = elemList.Item(0).Attributes("dsn").Value
+                If fsgMonitorID.Length = 0 Then
                     bResult = False
                     io_sgMSG = "Data file does not contain a valid Monitor ID (DSN). Unable to continue."
                 End If
@@ -927,7 +924,7 @@ ErrorHandler:
 
     End Function
 
-    Public Function ImportXML_ValidateNew_1(i_sgFile As String, ByRef io_sgMSG As String) As Boolean
+    Public Function ImportXML_Validate(i_sgFile As String, ByRef io_sgMSG As String) As Boolean
 
         'NOTE: This function  replaces the ImportXML_ValidateNew() I created 28AUG2016 15:00:00
 
@@ -961,7 +958,7 @@ ErrorHandler:
         If bResult = True And fbCancelDownload = False Then
             'Search for the list of ALL tyre layouts to apply
             If fbBtnApplyXMLLayoutClicked = False Then
-                bResult = ImportXML_FindAllLayoutsNew_2(elemList, io_sgMSG)
+                bResult = ImportXML_FindAllLayouts(elemList, io_sgMSG)
             End If
         End If
 
@@ -1002,15 +999,15 @@ ErrorHandler:
                         If Not currentLayout.Attributes("upos") Is Nothing Then
 
                             'Make sure the USN/vehicle position is a number between 1 and 5
-                            If currentLayout.Attributes("usn").Value.StartsWith(_monitorId & "-") Then
+                            If currentLayout.Attributes("usn").Value.StartsWith(fsgMonitorID & "-") Then
 
-                                If currentLayout.Attributes("layout").Value.ToString <> "00000000" Then
+                                If currentLayout.Attributes("layout").Value <> "00000000" Then
 
                                     ' The usn has the form "<monitor ID>-N", and the implicit
                                     ' conversion turns the remainder into N. For monitor "A1" and
                                     ' usn "A1-3", iTempSN is 3. A non-numeric remainder throws,
                                     ' and the Catch below returns False.
-                                    iTempSN = currentLayout.Attributes("usn").Value.Replace(_monitorId & "-", "")
+                                    iTempSN = currentLayout.Attributes("usn").Value.Replace(fsgMonitorID & "-", "")
 
                                     If iTempSN >= 1 And iTempSN <= 5 Then
 
@@ -1024,11 +1021,11 @@ ErrorHandler:
                                             XMLLayoutsItem = New XMLLayouts()
 
                                             XMLLayoutsItem.VehPos = currentLayout.Attributes("upos").Value
-                                            XMLLayoutsItem.UnitSN = currentLayout.Attributes("usn").Value.ToString
-                                            XMLLayoutsItem.UnitID = currentLayout.Attributes("uid").Value.ToString
+                                            XMLLayoutsItem.UnitSN = currentLayout.Attributes("usn").Value
+                                            XMLLayoutsItem.UnitID = currentLayout.Attributes("uid").Value
 
 
-                                            XMLLayoutsItem.RawLayout = currentLayout.Attributes("layout").Value.ToString
+                                            XMLLayoutsItem.RawLayout = currentLayout.Attributes("layout").Value
 
                                             'NOTE: Jun21: 
                                             'zentenor.xml file can have several layouts which
@@ -1059,9 +1056,7 @@ ErrorHandler:
             Next
 
             'Sort the layouts
-            Dim sortedLayouts As IOrderedEnumerable(Of XMLLayouts) = flstLayouts.OrderBy(Function(f) f.VehPos).ThenBy(Function(f) f.UnitSN).ThenBy(Function(f) f.dTimestamp)
-
-            flstLayouts = sortedLayouts.ToList
+            flstLayouts = flstLayouts.OrderBy(Function(f) f.VehPos).ThenBy(Function(f) f.UnitSN).ThenBy(Function(f) f.dTimestamp).ToList
 
         Catch ex As Exception
 

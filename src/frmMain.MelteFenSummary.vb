@@ -19,19 +19,19 @@ Partial Friend Class frmMain
         ' Any Excel error jumps to the handler. The block is then left half written, and
         ' i_flCurrRow stays wherever it had reached.
         On Error GoTo ErrorHandler
-#Disable Warning BC42030 ' Variable 'ixlRange_PressureTitle' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
-#Disable Warning BC42030 ' Variable 'ixlRange_VarianceTitle' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
+#Disable Warning BC42030 ' Variable 'xlPos1Title' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
+#Disable Warning BC42030 ' Variable 'xlPos3Title' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
 
         Dim iSummaryCol As Int16, lTitleRow As Long, sMode As String, sTitle As String
-        Dim sFirstSheetName As String, sSecondSheetName As String, sChartTitle As String, iCounter As Int16, iCounter1 As Integer
-        Dim ixlRange_PressureTitle As Excel.Range
-        Dim ixlRange_VarianceTitle As Excel.Range, lSummaryChartDataRow As Long
+        Dim sFirstSheetName As String, sSecondSheetName As String, sChartTitle As String, iCounter As Int16, iPos As Integer
+        Dim xlPos1Title As Excel.Range
+        Dim xlPos3Title As Excel.Range, lSummaryChartDataRow As Long
         Dim lSummaryChartHeight As Long, iChartRangeCol As Integer, lChartLeft As Long, lChartTop As Long, iChartWidth As Single
-        Dim ixlRange_Temp As Excel.Range, iLoopCount As Int16
-        Dim ixlRange_T2 As Excel.Range, ixlRange_T3 As Excel.Range, ixlRange_T4 As Excel.Range
-        Dim dctSeriesNameLocationMapping As Dictionary(Of String, String), dctLegendSeriesTypeMapping As Dictionary(Of String, Integer)
+        Dim xlFrontStats As Excel.Range, iLoopCount As Int16
+        Dim xlFrontRefCold As Excel.Range, xlRearStats As Excel.Range, xlRearRefCold As Excel.Range
+        Dim dctSeriesNames As Dictionary(Of String, String), dctSeriesAxisGroup As Dictionary(Of String, Integer)
         Dim dctColourMap As Dictionary(Of String, Integer)
-        Dim dctSeriesTypes As Dictionary(Of Integer, String)
+        Dim dctValueAxisTitles As Dictionary(Of Integer, String)
 
         '-------------------------------------------------------------------------------------------------------------------------------------
         'Create summary sheets
@@ -64,7 +64,7 @@ Partial Friend Class frmMain
                     End If
                     .Cells(2, 1).Value = "Increments"
                     .Interior.Color = VB.RGB(217, 217, 217)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
 
                 With .Range(.Cells(i_flCurrRow, 18), .Cells(i_flCurrRow + 1, 18))
@@ -75,7 +75,7 @@ Partial Friend Class frmMain
                     End If
                     .Cells(2, 1).Value = "Increments"
                     .Interior.Color = VB.RGB(217, 217, 217)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 'Store the First and Second Sheet of the workbook
                 sFirstSheetName = i_fxlBook.Worksheets(2).Name
@@ -105,7 +105,7 @@ Partial Friend Class frmMain
                         .Cells(2, 1).Style = "Percent"
                     End If
                     .Interior.Color = VB.RGB(146, 208, 80)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                     .Borders.LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders.Weight = Excel.XlBorderWeight.xlThin
                     .Borders.ColorIndex = 1
@@ -135,7 +135,7 @@ Partial Friend Class frmMain
                         .Cells(2, 1).Style = "Percent"
                     End If
                     .Interior.Color = VB.RGB(146, 208, 80)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                     .Borders.LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders.Weight = Excel.XlBorderWeight.xlThin
                     .Borders.ColorIndex = 1
@@ -149,10 +149,10 @@ Partial Friend Class frmMain
                 If i_sgMode = "PRESSURE" Then
                     ' Both modes make the same call, and only sTitle differs. The title cells come
                     ' back by reference and are filled in at the end of the method.
-                    MelteFenMods_PosHeaders(i_xlSheetSummary, i_flCurrRow, iSummaryCol, i_iPosCount, ixlRange_PressureTitle, ixlRange_VarianceTitle)
+                    MelteFenMods_PosHeaders(i_xlSheetSummary, i_flCurrRow, iSummaryCol, i_iPosCount, xlPos1Title, xlPos3Title)
                     sTitle = "Pressure"
                 Else
-                    MelteFenMods_PosHeaders(i_xlSheetSummary, i_flCurrRow, iSummaryCol, i_iPosCount, ixlRange_PressureTitle, ixlRange_VarianceTitle)
+                    MelteFenMods_PosHeaders(i_xlSheetSummary, i_flCurrRow, iSummaryCol, i_iPosCount, xlPos1Title, xlPos3Title)
                     sTitle = "Variance"
                 End If
                 i_flCurrRow = i_flCurrRow + 1
@@ -196,7 +196,7 @@ Partial Friend Class frmMain
                     .Font.Bold = True
                     .HorizontalAlignment = Excel.Constants.xlCenter
                     .Interior.Color = VB.RGB(217, 217, 217)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                     'Edge Lines
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
@@ -243,7 +243,7 @@ Partial Friend Class frmMain
                     .Font.Bold = True
                     .HorizontalAlignment = Excel.Constants.xlCenter
                     .Interior.Color = VB.RGB(217, 217, 217)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                     'Edge Lines
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
@@ -264,8 +264,8 @@ Partial Friend Class frmMain
                 iSummaryCol = 15
                 iCounter = 0
 
-                For iCounter1 = 1 To fiMaxTyres
-                    If farrAllTyres(iCounter1) Then
+                For iPos = 1 To fiMaxTyres
+                    If farrAllTyres(iPos) Then
                         iCounter = iCounter + 1
                         With .Range(.Cells(i_flCurrRow, iSummaryCol), .Cells(i_flCurrRow + 9, iSummaryCol))
                             ' The first two active tyres are counted against the front band edges
@@ -278,9 +278,9 @@ Partial Friend Class frmMain
                                 ' lands in the 32 row. FREQUENCY returns one value more than there
                                 ' are edges: the count above the top edge. That extra value does
                                 ' not fit in the ten cells.
-                                .FormulaArray = "=FREQUENCY('Pos " & iCounter1 & "'!" & i_sgMode & "_DATA,Summary!POS1_" & i_sgMode & "_RANGE)"
+                                .FormulaArray = "=FREQUENCY('Pos " & iPos & "'!" & i_sgMode & "_DATA,Summary!POS1_" & i_sgMode & "_RANGE)"
                             Else
-                                .FormulaArray = "=FREQUENCY('Pos " & iCounter1 & "'!" & i_sgMode & "_DATA,Summary!POS3_" & i_sgMode & "_RANGE)"
+                                .FormulaArray = "=FREQUENCY('Pos " & iPos & "'!" & i_sgMode & "_DATA,Summary!POS3_" & i_sgMode & "_RANGE)"
                             End If
                         End With
 
@@ -293,7 +293,7 @@ Partial Friend Class frmMain
                             iSummaryCol = iSummaryCol + 1
                         End If
                     End If
-                Next iCounter1
+                Next iPos
 
                 'Set the borders for the data range
                 With i_xlSheetSummary.Range(i_xlSheetSummary.Cells(i_flCurrRow - 1, 14), i_xlSheetSummary.Cells(i_flCurrRow + 9, 16))
@@ -349,20 +349,20 @@ Partial Friend Class frmMain
 
                 iCounter = 0
                 iSummaryCol = iSummaryCol + 1
-                For iCounter1 = 1 To fiMaxTyres
-                    If farrAllTyres(iCounter1) Then
+                For iPos = 1 To fiMaxTyres
+                    If farrAllTyres(iPos) Then
                         iCounter = iCounter + 1
                         ' Sums the ten frequency cells directly above.
                         .Range(.Cells(i_flCurrRow, iSummaryCol), .Cells(i_flCurrRow, iSummaryCol)).FormulaR1C1 = "=SUM(R[-10]C:R[-1]C)"
                         ' The name uses the tyre index, not the column counter, so it pairs with
                         ' POSn_NUMREADINGS for the same tyre.
-                        .Names.Add("POS" & iCounter1 & "_SUM_" & i_sgMode, RefersTo:=.Range(.Cells(i_flCurrRow, iSummaryCol), .Cells(i_flCurrRow, iSummaryCol)))
+                        .Names.Add("POS" & iPos & "_SUM_" & i_sgMode, RefersTo:=.Range(.Cells(i_flCurrRow, iSummaryCol), .Cells(i_flCurrRow, iSummaryCol)))
                         With .Range(.Cells(i_flCurrRow + 1, iSummaryCol), .Cells(i_flCurrRow + 1, iSummaryCol))
                             ' This is the share of the position's readings that fell in the ten
                             ' bands. It is 0 when POSn_NUMREADINGS is 0, which avoids a division
                             ' by zero. Readings above the top edge are not in the sum, so the
                             ' share can stay under 100%.
-                            .Formula = "=IF(POS" & iCounter1 & "_NUMREADINGS=0,0,POS" & iCounter1 & "_SUM_" & i_sgMode & " / POS" & iCounter1 & "_NUMREADINGS)"
+                            .Formula = "=IF(POS" & iPos & "_NUMREADINGS=0,0,POS" & iPos & "_SUM_" & i_sgMode & " / POS" & iPos & "_NUMREADINGS)"
                             .Font.Size = 8
                             .VerticalAlignment = Excel.Constants.xlCenter
                         End With
@@ -386,7 +386,7 @@ Partial Friend Class frmMain
                         End If
                         iSummaryCol = iSummaryCol + 1
                     End If
-                Next iCounter1
+                Next iPos
 
                 iSummaryCol = 14
                 ' The name covers two areas: front columns 15 and 16, and rear columns 19 to 16 +
@@ -458,7 +458,7 @@ Partial Friend Class frmMain
                     .Font.Bold = True
                     .HorizontalAlignment = Excel.Constants.xlCenter
                     .Interior.Color = VB.RGB(217, 217, 217)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                     'Edge Lines
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
@@ -482,7 +482,7 @@ Partial Friend Class frmMain
                     .Font.Bold = True
                     .HorizontalAlignment = Excel.Constants.xlCenter
                     .Interior.Color = VB.RGB(217, 217, 217)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                     'Edge Lines
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).LineStyle = Excel.XlLineStyle.xlContinuous
                     .Borders(Excel.XlBordersIndex.xlEdgeLeft).Weight = Excel.XlBorderWeight.xlThin
@@ -514,13 +514,13 @@ Partial Friend Class frmMain
 
                     iCounter = 0
                     iSummaryCol = 15
-                    For iCounter1 = 1 To fiMaxTyres
-                        If farrAllTyres(iCounter1) Then
+                    For iPos = 1 To fiMaxTyres
+                        If farrAllTyres(iPos) Then
                             iCounter = iCounter + 1
                             ' Each Pos sheet must define AVERAGE_PRESSURE, MIN_PRESSURE and
                             ' MAX_PRESSURE, and a missing one shows 0. This block always reads the
                             ' pressure names, whatever the mode.
-                            .Cells(i_flCurrRow + iLoopCount, iSummaryCol).Formula = "=IFERROR('Pos " & iCounter1 & "'!" & sMode & "_PRESSURE, 0)"
+                            .Cells(i_flCurrRow + iLoopCount, iSummaryCol).Formula = "=IFERROR('Pos " & iPos & "'!" & sMode & "_PRESSURE, 0)"
                             .Cells(i_flCurrRow + iLoopCount, iSummaryCol).NumberFormat = sFormat
                             If iCounter = 2 Then
                                 iSummaryCol = iSummaryCol + 3
@@ -578,10 +578,10 @@ Partial Friend Class frmMain
                 End With
                 iCounter = 0
                 iSummaryCol = 15
-                For iCounter1 = 1 To fiMaxTyres
-                    If farrAllTyres(iCounter1) Then
+                For iPos = 1 To fiMaxTyres
+                    If farrAllTyres(iPos) Then
                         iCounter = iCounter + 1
-                        .Cells(i_flCurrRow, iSummaryCol).Formula = "=IFERROR(POS" & iCounter1 & "_REFPRESSURE, 0)"
+                        .Cells(i_flCurrRow, iSummaryCol).Formula = "=IFERROR(POS" & iPos & "_REFPRESSURE, 0)"
                         .Cells(i_flCurrRow, iSummaryCol).HorizontalAlignment = Excel.Constants.xlCenter
                         If iCounter = 2 Then
                             iSummaryCol = iSummaryCol + 3
@@ -589,7 +589,7 @@ Partial Friend Class frmMain
                             iSummaryCol = iSummaryCol + 1
                         End If
                     End If
-                Next iCounter1
+                Next iPos
 
                 'Create cold row
                 With .Cells(i_flCurrRow + 1, 14)
@@ -688,15 +688,15 @@ Partial Friend Class frmMain
             End With
 
             'Define the start of the chart
-            ixlRange_Temp = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow, 14), i_xlSheetSummary.Cells(lSummaryChartDataRow + 3, 16))
+            xlFrontStats = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow, 14), i_xlSheetSummary.Cells(lSummaryChartDataRow + 3, 16))
 
-            ixlRange_T2 = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow + 5, 14), i_xlSheetSummary.Cells(lSummaryChartDataRow + 5 + 1, 16))
-            ixlRange_T3 = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow, 19), i_xlSheetSummary.Cells(lSummaryChartDataRow + 3, 12 + i_iPosCount + 6 - 2))
-            ixlRange_T4 = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow + 5, 19), i_xlSheetSummary.Cells(lSummaryChartDataRow + 5 + 1, 12 + i_iPosCount + 6 - 2))
+            xlFrontRefCold = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow + 5, 14), i_xlSheetSummary.Cells(lSummaryChartDataRow + 5 + 1, 16))
+            xlRearStats = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow, 19), i_xlSheetSummary.Cells(lSummaryChartDataRow + 3, 12 + i_iPosCount + 6 - 2))
+            xlRearRefCold = i_xlSheetSummary.Range(i_xlSheetSummary.Cells(lSummaryChartDataRow + 5, 19), i_xlSheetSummary.Cells(lSummaryChartDataRow + 5 + 1, 12 + i_iPosCount + 6 - 2))
 
             ' Four areas sit under one name, in this order: front table, front reference and cold,
             ' rear table, rear reference and cold.
-            i_xlSheetSummary.Names.Add(i_sgMode & "_CHARTDATA", RefersTo:=fxlApp.Union(ixlRange_Temp, ixlRange_T2, ixlRange_T3, ixlRange_T4))
+            i_xlSheetSummary.Names.Add(i_sgMode & "_CHARTDATA", RefersTo:=fxlApp.Union(xlFrontStats, xlFrontRefCold, xlRearStats, xlRearRefCold))
         End If
 
         ' Positions are measured on fxlSheet_Summary, so the charts line up with the tables only
@@ -747,19 +747,19 @@ Partial Friend Class frmMain
             iChartWidth = fxlSheet_Summary.Range(fxlSheet_Summary.Cells(1, iChartRangeCol + 8), fxlSheet_Summary.Cells(1, iChartRangeCol + 8 + 6)).Width
 
             ' The three maps are keyed by the same series names, "# Warnings" and "Avg RF", so a
-            ' renamed series must change in all of them. The type numbers tie each legend entry to
-            ' a name in dctSeriesTypes.
-            dctSeriesNameLocationMapping = New Dictionary(Of String, String)
-            dctSeriesNameLocationMapping.Add("# Warnings", "Warnings")
-            dctSeriesNameLocationMapping.Add("Avg RF", "RF Signal")
+            ' renamed series must change in all of them. The axis groups tie each series to a value
+            ' axis title in dctValueAxisTitles.
+            dctSeriesNames = New Dictionary(Of String, String)
+            dctSeriesNames.Add("# Warnings", "Warnings")
+            dctSeriesNames.Add("Avg RF", "RF Signal")
 
-            dctLegendSeriesTypeMapping = New Dictionary(Of String, Integer)
-            dctLegendSeriesTypeMapping.Add("# Warnings", 1)
-            dctLegendSeriesTypeMapping.Add("Avg RF", 2)
+            dctSeriesAxisGroup = New Dictionary(Of String, Integer)
+            dctSeriesAxisGroup.Add("# Warnings", Excel.XlAxisGroup.xlPrimary)
+            dctSeriesAxisGroup.Add("Avg RF", Excel.XlAxisGroup.xlSecondary)
 
-            dctSeriesTypes = New Dictionary(Of Integer, String)
-            dctSeriesTypes.Add(1, "Warning Count")
-            dctSeriesTypes.Add(2, "RF Strength")
+            dctValueAxisTitles = New Dictionary(Of Integer, String)
+            dctValueAxisTitles.Add(Excel.XlAxisGroup.xlPrimary, "Warning Count")
+            dctValueAxisTitles.Add(Excel.XlAxisGroup.xlSecondary, "RF Strength")
 
             dctColourMap = New Dictionary(Of String, Integer)
             dctColourMap.Add("# Warnings", VB.RGB(255, 0, 0))
@@ -768,13 +768,13 @@ Partial Friend Class frmMain
             ' WARNINGS_AND_RF_CHARTDATA is not created here and must already exist in the
             ' workbook.
             MelteFenMods_CreateChart("WARNINGS_AND_RF_CHARTDATA", sChartTitle, lChartTop, lChartLeft,
-                                     lSummaryChartHeight, iChartWidth, Excel.XlRowCol.xlColumns, dctColourMap, dctSeriesNameLocationMapping, dctLegendSeriesTypeMapping, dctSeriesTypes)
+                                     lSummaryChartHeight, iChartWidth, Excel.XlRowCol.xlColumns, dctColourMap, dctSeriesNames, dctSeriesAxisGroup, dctValueAxisTitles)
         End If
 
         ' In SUMMARY mode Nothing was passed for both cells. These stay Nothing there, and no
         ' title is written.
-        If Not ixlRange_PressureTitle Is Nothing Then ixlRange_PressureTitle.Value = sTitle
-        If Not ixlRange_VarianceTitle Is Nothing Then ixlRange_VarianceTitle.Value = sTitle
+        If Not xlPos1Title Is Nothing Then xlPos1Title.Value = sTitle
+        If Not xlPos3Title Is Nothing Then xlPos3Title.Value = sTitle
 
         ' Leaves blank rows before whatever block the caller writes next.
         i_flCurrRow = i_flCurrRow + 3
@@ -785,8 +785,8 @@ ErrorHandler:
         gnErrWhere("MelteFenMods_SummarySheet()", Nothing, "")
         Exit Sub
         Resume
-#Enable Warning BC42030 ' Variable 'ixlRange_PressureTitle' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
-#Enable Warning BC42030 ' Variable 'ixlRange_VarianceTitle' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
+#Enable Warning BC42030 ' Variable 'xlPos1Title' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
+#Enable Warning BC42030 ' Variable 'xlPos3Title' is passed by reference before it has been assigned a value. A null reference exception could result at runtime.
     End Sub
 
 

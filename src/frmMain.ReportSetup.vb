@@ -2,7 +2,6 @@ Option Explicit On
 
 
 Imports Microsoft.Office
-Imports Microsoft.Office.Interop.Word
 Imports Excel = Microsoft.Office.Interop.Excel
 Imports System.Net.Mail
 
@@ -21,36 +20,36 @@ Partial Friend Class frmMain
         On Error GoTo error_handler
 
         ReDim farrHeaders(0, 6)
-        farrHeaders(0, 0) = "Reading Date"
-        farrHeaders(0, 1) = "Pressure (" & fsgPressureUnit & ")"
+        farrHeaders(0, IX_TIME) = "Reading Date"
+        farrHeaders(0, IX_PRESSURE) = "Pressure (" & fsgPressureUnit & ")"
         ' Column numbers here are one more than the header index they name: pressure sits at index
         ' 1 but fiPressCol is 2, fault at 3 gives 4, reference pressure at 4 gives 5.
         fiPressCol = 2 '(starts at 0)
         ' Any other unit, including an empty one, gives the Fahrenheit header.
         If fsgTempUnit = "C" Or fsgTempUnit = "Convert F to C" Then
-            farrHeaders(0, 2) = "Temperature (C)"
+            farrHeaders(0, IX_TEMP) = "Temperature (C)"
         Else
-            farrHeaders(0, 2) = "Temperature (F)"
+            farrHeaders(0, IX_TEMP) = "Temperature (F)"
         End If
-        farrHeaders(0, 3) = "Fault *"
+        farrHeaders(0, IX_FAULT) = "Fault *"
         fiFaultCol = 4
-        farrHeaders(0, 4) = "Reference Pressure (" & fsgPressureUnit & ")"
+        farrHeaders(0, IX_REFPRESS) = "Reference Pressure (" & fsgPressureUnit & ")"
         fiRefPressCol = 5
-        farrHeaders(0, 5) = "Signal Strength"
+        farrHeaders(0, IX_SIGNAL) = "Signal Strength"
 
         ' Row 0 holds headers and rows 1 to fiMaxTyres hold one tyre each. With fiMaxTyres of 0
         ' only the header row exists and the loop below does not run.
         ReDim farrSummary(fiMaxTyres, 9) 'header plus max tyres: position, n readings, n warnings, n high temps, RF, n missed readings, n changed positions
-        farrSummary(0, 0) = "Pos"
-        farrSummary(0, 1) = "Pressure (" & fsgPressureUnit & ")"
-        farrSummary(0, 2) = "Reference Pressure (" & fsgPressureUnit & ")"
-        farrSummary(0, 3) = "# Readings"
-        farrSummary(0, 4) = "# Missed Readings"
-        farrSummary(0, 5) = "# Warnings"
-        farrSummary(0, 6) = "# High Temp"
-        farrSummary(0, 7) = "Avg RF"
-        farrSummary(0, 8) = "Messages"
-        farrSummary(0, 9) = "" 'choose col
+        farrSummary(0, IX_SUMMARY_POS) = "Pos"
+        farrSummary(0, IX_SUMMARY_PRESSURE) = "Pressure (" & fsgPressureUnit & ")"
+        farrSummary(0, IX_SUMMARY_REFPRESSURE) = "Reference Pressure (" & fsgPressureUnit & ")"
+        farrSummary(0, IX_SUMMARY_NUMREADINGS) = "# Readings"
+        farrSummary(0, IX_SUMMARY_NUMMISSEDREADINGS) = "# Missed Readings"
+        farrSummary(0, IX_SUMMARY_NUMWARNINGS) = "# Warnings"
+        farrSummary(0, IX_SUMMARY_NUMHIGHTEMP) = "# High Temp"
+        farrSummary(0, IX_SUMMARY_RFSTRENGTH) = "Avg RF"
+        farrSummary(0, IX_SUMMARY_MESSAGES) = "Messages"
+        farrSummary(0, IX_SUMMARY_RFCOUNT) = "" 'choose col
 
         ReDim farrStartRow(fiMaxTyres)
         ReDim farrAllData(fiMaxTyres)
@@ -64,15 +63,15 @@ Partial Friend Class frmMain
         For PosLoop As Integer = 1 To fiMaxTyres
             ' Each tyre gets rows 0 to 30000 and columns 0 to 6. Element 0 of farrAllData is never
             ' given an array, matching the summary where row 0 is the header.
-            ReDim farrAllData(PosLoop)(30000, 6)
-            farrSummary(PosLoop, 0) = "Pos " & PosLoop
-            farrSummary(PosLoop, 3) = 0 'n readings
-            farrSummary(PosLoop, 4) = 0 'n missed
-            farrSummary(PosLoop, 5) = 0 'n warnings
-            farrSummary(PosLoop, 6) = 0 'n high temp
-            farrSummary(PosLoop, 7) = 0 'RF
-            farrSummary(PosLoop, 8) = "" 'messages
-            farrSummary(PosLoop, 9) = 0
+            ReDim farrAllData(PosLoop)(MAX_DATA_ROWS, 6)
+            farrSummary(PosLoop, IX_SUMMARY_POS) = "Pos " & PosLoop
+            farrSummary(PosLoop, IX_SUMMARY_NUMREADINGS) = 0 'n readings
+            farrSummary(PosLoop, IX_SUMMARY_NUMMISSEDREADINGS) = 0 'n missed
+            farrSummary(PosLoop, IX_SUMMARY_NUMWARNINGS) = 0 'n warnings
+            farrSummary(PosLoop, IX_SUMMARY_NUMHIGHTEMP) = 0 'n high temp
+            farrSummary(PosLoop, IX_SUMMARY_RFSTRENGTH) = 0 'RF
+            farrSummary(PosLoop, IX_SUMMARY_MESSAGES) = "" 'messages
+            farrSummary(PosLoop, IX_SUMMARY_RFCOUNT) = 0
         Next
 
         'pp v3.6.1

@@ -30,10 +30,10 @@ OpenSiteAddress_Error:
     End Sub
 
     Private Sub cmdUpload_Click(sender As Object, e As EventArgs) Handles cmdUpload.Click
-        Dim fUploadBrowseDiag As New OpenFileDialog()
-        fUploadBrowseDiag.Title = "Upload File"
-        If (fUploadBrowseDiag.ShowDialog() = Windows.Forms.DialogResult.OK) Then
-            MsgBox(UploadFile(fUploadBrowseDiag.FileName, "http://" & gsgQUALALIA_WWWDOMAIN & "/VMC_support/upload.php", "file", "", ""), MsgBoxStyle.Information, "Upload")
+        Dim dialog As New OpenFileDialog()
+        dialog.Title = "Upload File"
+        If (dialog.ShowDialog() = Windows.Forms.DialogResult.OK) Then
+            MsgBox(UploadFile(dialog.FileName, "http://" & gsgQUALALIA_WWWDOMAIN & "/VMC_support/upload.php", "file", "", ""), MsgBoxStyle.Information, "Upload")
         End If
     End Sub
 

@@ -34,11 +34,11 @@ Partial Friend Class frmMain
         Dim iColMargin As Short = 0
         Dim iVMCcol As Short = 0
         Dim iPressProCol As Short = 0
-        Dim iMinPressure As Short, iMaxPressure As Single
+        Dim iMinPressure As Short, sMaxPressure As Single
         Dim lSheetStartRow As Long = 30
-        Dim iChartTop As Integer = ALARM_HIGHTEMP
+        Dim iChartTop As Integer = 100
         Dim iChartHt As Integer = 250
-        Dim fChartWd As Single = 0
+        Dim sChartWd As Single = 0
         Dim rgFmtCond As Excel.FormatCondition
         Dim pg As Excel.PageSetup
         Dim xlSheetPos As Excel.Worksheet
@@ -118,7 +118,7 @@ Partial Friend Class frmMain
             End If
             sgStep = "122"
 122:
-            Excel_Bas.AddParamsToWorksheet(fxlSheet_Summary, fcolParams, 4, 3, 8)
+            Excel_Bas.AddParamsToWorksheet(fxlSheet_Summary, fcolParams, PARAM_ROW_START, 3, 8)
             ' Each parameter beyond two moves the table down one row, so 5 parameters move it from
             ' row 30 to row 33.
             lSheetStartRow = lSheetStartRow + (fcolParams.Count - 2)
@@ -174,24 +174,24 @@ Partial Friend Class frmMain
 125:
                         iPosition = iUnits
                         'anything except "No Data" / "Unused" needs to be converted from PSI
-                        Select Case farrSummary(iUnits, 1)
+                        Select Case farrSummary(iUnits, IX_SUMMARY_PRESSURE)
                             Case "250"
-                                farrSummary(iUnits, 1) = ""
-                                farrSummary(iUnits, 3) = "No Data"
+                                farrSummary(iUnits, IX_SUMMARY_PRESSURE) = ""
+                                farrSummary(iUnits, IX_SUMMARY_NUMREADINGS) = "No Data"
                             Case "251"
-                                farrSummary(iUnits, 1) = ""
-                                farrSummary(iUnits, 3) = "Unused"
+                                farrSummary(iUnits, IX_SUMMARY_PRESSURE) = ""
+                                farrSummary(iUnits, IX_SUMMARY_NUMREADINGS) = "Unused"
                             Case Else
-                                If fsgPressureUnit <> "PSI" Then farrSummary(iUnits, 1) = PSItoBAR(farrSummary(iUnits, 1), 2)
+                                If fsgPressureUnit <> "PSI" Then farrSummary(iUnits, IX_SUMMARY_PRESSURE) = PSItoBAR(farrSummary(iUnits, IX_SUMMARY_PRESSURE), 2)
                         End Select
 
                         ' Column 2 must be numeric here, because CShort of text raises an
                         ' error and jumps to ErrHand. Values above 249 are markers and are
                         ' blanked rather than converted.
-                        If CShort(farrSummary(iUnits, 2)) > 249 Then
-                            farrSummary(iUnits, 2) = ""
+                        If CShort(farrSummary(iUnits, IX_SUMMARY_REFPRESSURE)) > 249 Then
+                            farrSummary(iUnits, IX_SUMMARY_REFPRESSURE) = ""
                         ElseIf fsgPressureUnit <> "PSI" Then
-                            farrSummary(iUnits, 2) = PSItoBAR(farrSummary(iUnits, 2), 2)
+                            farrSummary(iUnits, IX_SUMMARY_REFPRESSURE) = PSItoBAR(farrSummary(iUnits, IX_SUMMARY_REFPRESSURE), 2)
                         End If
 
                         ' CELL("filename") returns "path[book]sheet", so the text after "]" is the
@@ -217,10 +217,10 @@ Partial Friend Class frmMain
                         ' This counts line feeds in the notes text. Two line feeds mean three
                         ' lines, so the row becomes 3 times its current height.
                         iTmp = 0
-                        iTmp = farrSummary(iPosition, 8).ToString.IndexOf(vbLf, iTmp)
+                        iTmp = farrSummary(iPosition, IX_SUMMARY_MESSAGES).ToString.IndexOf(vbLf, iTmp)
                         While iTmp <> -1
                             i = i + 1
-                            iTmp = farrSummary(iPosition, 8).ToString.IndexOf(vbLf, iTmp + 1)
+                            iTmp = farrSummary(iPosition, IX_SUMMARY_MESSAGES).ToString.IndexOf(vbLf, iTmp + 1)
                         End While
                         With fxlSheet_Data.Rows(flCurrRow)
                             If i > 0 Then
@@ -387,13 +387,13 @@ Partial Friend Class frmMain
             sgStep = "139"
 139:
             'total width of the first 12 columns is used for the chart width
-            fChartWd = 0
+            sChartWd = 0
             ' Columns are autofitted first, so the chart spans the fitted width of columns 1-12
             ' less 40 points. Twelve columns of 60 points give 680.
             For i = 1 To 12
-                fChartWd += fxlSheet_Data.Cells(1, i).Width
+                sChartWd += fxlSheet_Data.Cells(1, i).Width
             Next
-            fChartWd -= 40
+            sChartWd -= 40
 
             With fxlSheet_Data.Cells(lSheetStartRow, 1)
                 .value = "Final Readings and Statistics"
@@ -416,12 +416,12 @@ Partial Friend Class frmMain
             End If
 
             'Add worksheet titles
-            Excel_Bas.SetWorksheetHeader(fxlSheet_Data, fxlSheet_Data.Range(fxlSheet_Data.Cells(2, 1), fxlSheet_Data.Cells(2, 12)), "enTIRE PressureAgent", 2, 49)
+            Excel_Bas.SetWorksheetHeader(fxlSheet_Data, fxlSheet_Data.Range(fxlSheet_Data.Cells(2, 1), fxlSheet_Data.Cells(2, TITLE_COLS)), "enTIRE PressureAgent", 2, 49)
 
             If fsgVehID.Length = 0 Then
-                Excel_Bas.SetWorksheetHeader2(fxlSheet_Data, fxlSheet_Data.Range(fxlSheet_Data.Cells(1, 1), fxlSheet_Data.Cells(1, 12)), "Pressure Data Extract - Monitor ID '" & _monitorId & "'", 2, 49)
+                Excel_Bas.SetWorksheetHeader2(fxlSheet_Data, fxlSheet_Data.Range(fxlSheet_Data.Cells(1, 1), fxlSheet_Data.Cells(1, TITLE_COLS)), "Pressure Data Extract - Monitor ID '" & fsgMonitorID & "'", 2, 49)
             Else
-                Excel_Bas.SetWorksheetHeader2(fxlSheet_Data, fxlSheet_Data.Range(fxlSheet_Data.Cells(1, 1), fxlSheet_Data.Cells(1, 12)), "Pressure Data Extract - Vehicle '" & fsgVehID & "', Monitor ID '" & _monitorId & "'", 2, 49)
+                Excel_Bas.SetWorksheetHeader2(fxlSheet_Data, fxlSheet_Data.Range(fxlSheet_Data.Cells(1, 1), fxlSheet_Data.Cells(1, TITLE_COLS)), "Pressure Data Extract - Vehicle '" & fsgVehID & "', Monitor ID '" & fsgMonitorID & "'", 2, 49)
             End If
             sgStep = "143"
 143:
@@ -452,7 +452,7 @@ Partial Friend Class frmMain
             ' The chart is placed on the sheet fxlSheet_Data refers to at this point. The variable
             ' is reassigned to each "Pos n" sheet below, so the chart is reached only through
             ' fxlChart from here on.
-            fxlChart = fxlSheet_Data.ChartObjects().Add(10, iChartTop, fChartWd, iChartHt).Chart
+            fxlChart = fxlSheet_Data.ChartObjects().Add(10, iChartTop, sChartWd, iChartHt).Chart
             sgStep = "149"
 149:
             fxlChart.HasLegend = False
@@ -478,7 +478,7 @@ Partial Friend Class frmMain
                         If iTmp = 1 Then
                             sgStep = "152"
 152:
-                            fxlChart.SetSourceData(fxlSheet_Data.Range(fxlSheet_Data.Cells(flCurrRow, 1), fxlSheet_Data.Cells(flLastRow, 2)), 2)
+                            fxlChart.SetSourceData(fxlSheet_Data.Range(fxlSheet_Data.Cells(flCurrRow, 1), fxlSheet_Data.Cells(flLastRow, 2)), Excel.XlRowCol.xlColumns)
                             fxlChart.ChartType = Excel.XlChartType.xlXYScatterLinesNoMarkers
                             fxlChart.HasTitle = True
                             sgStep = "153"
@@ -749,7 +749,7 @@ Partial Friend Class frmMain
                 iTmp += 1
                 With fxlSheet_Summary.Cells(iTmp, 14)
                     .Interior.Color = RGB(146, 208, 80)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 With fxlSheet_Summary.Cells(iTmp, 15)
                     .Value = "Green"
@@ -764,7 +764,7 @@ Partial Friend Class frmMain
                 iTmp += 1
                 With fxlSheet_Summary.Cells(iTmp, 14)
                     .Interior.Color = RGB(0, 176, 240)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 With fxlSheet_Summary.Cells(iTmp, 15)
                     .Value = "Blue"
@@ -784,7 +784,7 @@ Partial Friend Class frmMain
                 iTmp += 1
                 With fxlSheet_Summary.Cells(iTmp, 14)
                     .Interior.Color = RGB(0, 176, 240)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 With fxlSheet_Summary.Cells(iTmp, 15)
                     .Value = "Blue"
@@ -798,7 +798,7 @@ Partial Friend Class frmMain
                 iTmp += 1
                 With fxlSheet_Summary.Cells(iTmp, 14)
                     .Interior.Color = RGB(255, 255, 0)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 With fxlSheet_Summary.Cells(iTmp, 15)
                     .Value = "Yellow"
@@ -836,7 +836,7 @@ Partial Friend Class frmMain
                 iTmp += 1
                 With fxlSheet_Summary.Cells(iTmp, 14)
                     .Interior.Color = RGB(255, 255, 0)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 With fxlSheet_Summary.Cells(iTmp, 15)
                     .Value = "Yellow"
@@ -850,7 +850,7 @@ Partial Friend Class frmMain
                 iTmp += 1
                 With fxlSheet_Summary.Cells(iTmp, 14)
                     .Interior.Color = RGB(255, 192, 0)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 With fxlSheet_Summary.Cells(iTmp, 15)
                     .Value = "Orange"
@@ -864,7 +864,7 @@ Partial Friend Class frmMain
                 iTmp += 1
                 With fxlSheet_Summary.Cells(iTmp, 14)
                     .Interior.Color = RGB(255, 0, 0)
-                    .Interior.Pattern = Excel.Constants.xlBoth
+                    .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 With fxlSheet_Summary.Cells(iTmp, 15)
                     .Value = "Red"
@@ -877,7 +877,7 @@ Partial Friend Class frmMain
 
                 'find the lowest minimum and highest maximum pressure for the chart axis
                 iMinPressure = -999
-                iMaxPressure = -999
+                sMaxPressure = -999
                 For iUnits = 1 To fiMaxTyres
                     If farrAllTyres(iUnits) = True Then
                         If Excel_Bas.ExcelRangeExists(fxlBook.Worksheets("Pos " & iUnits), "MIN_PRESSURE") Then
@@ -889,8 +889,8 @@ Partial Friend Class frmMain
                         End If
                         If Excel_Bas.ExcelRangeExists(fxlBook.Worksheets("Pos " & iUnits), "MAX_PRESSURE") Then
                             If fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value.ToString.Length > 0 Then
-                                If iMaxPressure = -999 Or iMaxPressure < fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value Then
-                                    iMaxPressure = fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value
+                                If sMaxPressure = -999 Or sMaxPressure < fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value Then
+                                    sMaxPressure = fxlBook.Worksheets("Pos " & iUnits).Range("MAX_PRESSURE").Value
                                 End If
                             End If
                         End If
@@ -909,13 +909,13 @@ Partial Friend Class frmMain
                     If iMinPressure < 0 Then iMinPressure = 0
                     fxlChart.Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlPrimary).MinimumScale = iMinPressure
                 End If
-                If iMaxPressure <> -999 Then
+                If sMaxPressure <> -999 Then
                     If fsgPressureUnit <> "PSI" Then
-                        iMaxPressure = iMaxPressure + PSItoBAR(5, 2)
+                        sMaxPressure = sMaxPressure + PSItoBAR(5, 2)
                     Else
-                        iMaxPressure += 5
+                        sMaxPressure += 5
                     End If
-                    fxlChart.Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlPrimary).MaximumScale = iMaxPressure
+                    fxlChart.Axes(Excel.XlAxisType.xlValue, Excel.XlAxisGroup.xlPrimary).MaximumScale = sMaxPressure
                 End If
                 ' Header pictures are loaded from a file path, so the logo resource is first saved
                 ' to a temporary .jpg.
@@ -1014,7 +1014,7 @@ Partial Friend Class frmMain
         End If
         ' This call runs whenever the function gets this far, including after a cancel, but not
         ' when an error has jumped to ErrHand.
-        CallHome(_monitorId, iNumTyres, fbPulseImport)
+        CallHome(fsgMonitorID, iNumTyres, fbPulseImport)
 
         Excel_SummarySheet = bSuccess
         Exit Function

@@ -42,7 +42,6 @@ Partial Friend Class frmMain
         Dim fstream As FileStream
         Dim requestStream As Stream
         Dim boundarystring As String
-        Dim requestPath As String
 
         On Error GoTo Err_UploadFile
 
@@ -51,8 +50,7 @@ Partial Friend Class frmMain
         If contenttype = Nothing OrElse contenttype.Length = 0 Then contenttype = "application/octet-stream"
 
         ' "?" is always added, so an empty querystring leaves the URL ending in "?".
-        requestPath = "?" + querystring
-        Dim _url As New Uri(url + requestPath)
+        Dim _url As New Uri(url + "?" + querystring)
 
         Dim strBoundary As String = System.DateTime.Now.Ticks.ToString("x")
         ' The boundary is padded with dashes to 39 characters. For example, a 15-character hex
@@ -103,8 +101,7 @@ Partial Friend Class frmMain
         ' ContentLength must equal exactly the bytes written below: the part header, the whole
         ' file and the trailing boundary. Any change to what is written must be matched here, or
         ' the request fails.
-        Dim lTotalLength As Long = postHeaderBytes.Length + fstream.Length + boundarybytes.Length
-        request.ContentLength = lTotalLength
+        request.ContentLength = postHeaderBytes.Length + fstream.Length + boundarybytes.Length
 
         ' send request stream first
         requestStream = request.GetRequestStream()
@@ -157,20 +154,20 @@ Err_UploadFile:
     End Function
     Private Sub mnuBrowseAP3File_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles mnuBrowseAP3File.Click
 
-        Dim fDownloadBrowseDiag As New OpenFileDialog()
-        fDownloadBrowseDiag.Title = "Open AP3 File"
-        fDownloadBrowseDiag.Filter = "AP3 files (*.ap3)|*.ap3"
-        fDownloadBrowseDiag.FilterIndex = 2
-        fDownloadBrowseDiag.Multiselect = False
-        If (fDownloadBrowseDiag.ShowDialog() = Windows.Forms.DialogResult.OK) Then
-            DoDownload(fDownloadBrowseDiag.FileName)
+        Dim dialog As New OpenFileDialog()
+        dialog.Title = "Open AP3 File"
+        dialog.Filter = "AP3 files (*.ap3)|*.ap3"
+        dialog.FilterIndex = 2
+        dialog.Multiselect = False
+        If (dialog.ShowDialog() = Windows.Forms.DialogResult.OK) Then
+            DoDownload(dialog.FileName)
         End If
 
     End Sub
     ' Logs program behaviour
 #Region "Logging"
     Private Sub WriteToLogOLD(ByVal i_oOutput As Object, ByVal i_sgPrefix As String)
-        Dim d_sgOutput As String, b As Byte
+        Dim sgOutput As String, b As Byte
 
         Try
             If (fbEnableLogging And Not fLogFile Is Nothing) Then
@@ -179,7 +176,7 @@ Err_UploadFile:
 
                 End If
 
-                d_sgOutput = ""
+                sgOutput = ""
 
                 ' Convert numeric byte stream array
                 Try
@@ -187,10 +184,10 @@ Err_UploadFile:
                     ' A non-enumerable value, or elements that can't convert to Byte, throw here,
                     ' and the value is then logged through ToString instead.
                     For Each b In i_oOutput
-                        d_sgOutput = d_sgOutput & CStr(b) & " "
+                        sgOutput = sgOutput & CStr(b) & " "
                     Next
 
-                    fLogFile.WriteLine(flLine.ToString & ") " & i_sgPrefix & d_sgOutput.TrimEnd)
+                    fLogFile.WriteLine(flLine.ToString & ") " & i_sgPrefix & sgOutput.TrimEnd)
 
                 Catch ex As Exception
 

@@ -8,7 +8,7 @@ Partial Friend Class frmMain
     Private fsgXMLLayoutInForce As String = ""
 
     'Loops through the XML file to find all tyre position layouts: one entry a unit and layout, counting its unit events
-    Public Function ImportXML_FindAllLayoutsNew_2(ByRef i_elemList As XmlNodeList, ByRef io_sgMSG As String) As Boolean
+    Public Function ImportXML_FindAllLayouts(ByRef i_elemList As XmlNodeList, ByRef io_sgMSG As String) As Boolean
 
         Dim XMLLayoutsItem As XMLLayouts
         Dim XMLLayoutsFound As XMLLayouts
@@ -17,23 +17,23 @@ Partial Friend Class frmMain
 
             flstLayouts.Clear()
 
-            For Each currentLayout As XmlNode In i_elemList
+            For Each elem As XmlNode In i_elemList
 
-                If currentLayout.Attributes("type").Value = "unit" Then
+                If elem.Attributes("type").Value = "unit" Then
 
-                    If ImportXML_EventLacks(currentLayout).Length > 0 Then
+                    If ImportXML_EventLacks(elem).Length > 0 Then
                         io_sgMSG = "Data file contains a unit event that cannot be read. Unable to continue."
                         Return False
                     End If
 
                     XMLLayoutsItem = New XMLLayouts()
-                    XMLLayoutsItem.VehPos = currentLayout.Attributes("upos").Value
-                    XMLLayoutsItem.UnitSN = currentLayout.Attributes("usn").Value
-                    XMLLayoutsItem.UnitID = currentLayout.Attributes("uid").Value
-                    XMLLayoutsItem.RawLayout = currentLayout.Attributes("layout").Value
+                    XMLLayoutsItem.VehPos = elem.Attributes("upos").Value
+                    XMLLayoutsItem.UnitSN = elem.Attributes("usn").Value
+                    XMLLayoutsItem.UnitID = elem.Attributes("uid").Value
+                    XMLLayoutsItem.RawLayout = elem.Attributes("layout").Value
                     'No axle (0) and 6 are not tyre counts: 24000000 is the layout 24
                     XMLLayoutsItem.Layout = XMLLayoutsItem.RawLayout.Replace("0", "").Replace("6", "")
-                    XMLLayoutsItem.dTimestamp = DateTime.Parse(currentLayout.Attributes("tstamp").Value, CultureInfo.GetCultureInfo("en-US"), DateTimeStyles.AssumeLocal)
+                    XMLLayoutsItem.dTimestamp = DateTime.Parse(elem.Attributes("tstamp").Value, CultureInfo.GetCultureInfo("en-US"), DateTimeStyles.AssumeLocal)
 
                     If XMLLayoutsItem.Layout.Length > 0 Then
                         XMLLayoutsFound = flstLayouts.Find(Function(f) f.UnitSN = XMLLayoutsItem.UnitSN And f.Layout = XMLLayoutsItem.Layout)
@@ -53,7 +53,7 @@ Partial Friend Class frmMain
 
         Catch ex As Exception
 
-            gnErrWhere("ImportXML_FindAllLayoutsNew_2()", ex)
+            gnErrWhere("ImportXML_FindAllLayouts()", ex)
             Return False
 
         End Try
@@ -96,7 +96,7 @@ ErrorHandler:
     End Sub
 
     'The layout's tyres become the positions in use, its unit ID the vehicle ID; its workbook gets its own alert list
-    Public Function ImportXML_ProcessLayoutNew_4(ByRef io_sgMSG As String, ByVal i_XMLLayoutsItem As XMLLayouts) As Boolean
+    Public Function ImportXML_ProcessLayout(ByRef io_sgMSG As String, ByVal i_XMLLayoutsItem As XMLLayouts) As Boolean
 
         On Error GoTo ErrorHandler
 
@@ -123,7 +123,7 @@ ErrorHandler:
 
 ErrorHandler:
 
-        gnErrWhere("ImportXML_ProcessLayoutNew_4()")
+        gnErrWhere("ImportXML_ProcessLayout()")
         Return False
 
         Resume
@@ -204,7 +204,7 @@ ErrorHandler:
                     If fdStartDate = Nothing Then fdStartDate = io_dTimestamp
                     farrSensorIDs(iTyre) = .ItemOf("sid").Value
 
-                    If Not WriteExcelLine(io_lLineCount(iTyre), _monitorId, io_dTimestamp, .ItemOf("sid").Value, .ItemOf("tpos").Value, .ItemOf("pres").Value, CShort(.ItemOf("temp").Value), .ItemOf("ref").Value, IIf(.ItemOf("fault").Value = "0", "", .ItemOf("fault").Value), .ItemOf("rf").Value, iTyre) Then
+                    If Not WriteExcelLine(io_lLineCount(iTyre), fsgMonitorID, io_dTimestamp, .ItemOf("sid").Value, .ItemOf("tpos").Value, .ItemOf("pres").Value, CShort(.ItemOf("temp").Value), .ItemOf("ref").Value, IIf(.ItemOf("fault").Value = "0", "", .ItemOf("fault").Value), .ItemOf("rf").Value, iTyre) Then
                         Return False
                     End If
 

@@ -134,7 +134,7 @@ Partial Friend Class frmMain
 	Private Const IX_SUMMARY_PRESSURE As Short = 1
 	Private Const IX_SUMMARY_REFPRESSURE As Short = 2
 	Private Const IX_SUMMARY_NUMREADINGS As Short = 3
-	Private Const IX_NUMMISSEDREADINGS As Short = 4
+	Private Const IX_SUMMARY_NUMMISSEDREADINGS As Short = 4
 	Private Const IX_SUMMARY_NUMWARNINGS As Short = 5
 	Private Const IX_SUMMARY_NUMHIGHTEMP As Short = 6
 	Private Const IX_SUMMARY_RFSTRENGTH As Short = 7

@@ -23,7 +23,7 @@ Namespace Microsoft.Office.Core
 End Namespace
 
 Namespace Microsoft.Office.Interop.Excel
-    Public Enum Constants : xlBoth = 1 : xlBottom = -4107 : xlCenter = -4108 : xlLeft = -4131 : xlNone = -4142 : xlRight = -4152 : End Enum
+    Public Enum Constants : xlBottom = -4107 : xlCenter = -4108 : xlLeft = -4131 : xlNone = -4142 : xlRight = -4152 : End Enum
     Public Enum XlApplicationInternational : xlDecimalSeparator = 3 : xlDateSeparator = 17 : xlTimeSeparator = 18 : xlYearCode = 19 : xlMonthCode = 20 : xlDayCode = 21 : xlHourCode = 22 : xlMinuteCode = 23 : xlDateOrder = 32 : xl24HourClock = 33 : End Enum
     Public Enum XlAutoFillType : xlFillDefault = 0 : End Enum
     Public Enum XlAxisGroup : xlPrimary = 1 : xlSecondary = 2 : End Enum
