@@ -186,7 +186,7 @@ ErrorHandler:
     ''' the variance (pressure / reference pressure) in column 7 and, below the data, the cells
     ''' AVERAGE_, STDEV_, MIN_, MAX_PRESSURE, COUNT_READINGS and AVERAGE_, STDEV_VARIANCE.
     ''' </summary>
-    Public Sub MelteFenMods_DataSheets(ByRef i_fxlApp As Excel.Application, ByRef i_fxlBook As Excel.Workbook, ByRef i_xlSheetSummary As Excel.Worksheet, ByRef i_xlSheetData As Excel.Worksheet, ByVal i_arrStartRow As Object, ByVal i_lLineCount() As Integer, ByVal i_iPosCount As Integer)
+    Public Sub MelteFenMods_DataSheets(ByRef i_xlApp As Excel.Application, ByRef i_xlBook As Excel.Workbook, ByRef i_xlSheetSummary As Excel.Worksheet, ByRef i_xlSheetData As Excel.Worksheet, ByVal i_arrStartRow As Object, ByVal i_lLineCount() As Integer, ByVal i_iPosCount As Integer)
 
         On Error GoTo ErrorHandler
 
@@ -195,7 +195,7 @@ ErrorHandler:
 
         For iPos As Integer = 1 To fiMaxTyres
             If farrAllTyres(iPos) Then
-                With i_fxlBook.Worksheets("Pos " & iPos)
+                With i_xlBook.Worksheets("Pos " & iPos)
                     lRow = i_arrStartRow(iPos) + i_lLineCount(iPos) + 1
                     .Cells(i_arrStartRow(iPos) - 1, 7).Value = "Variance"
                     .Range("VARIANCE_DATA").FormulaR1C1 = "=IF(AND(ISNUMBER(RC2),N(RC5)>0),RC2/RC5,"""")"

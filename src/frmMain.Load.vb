@@ -149,28 +149,28 @@ frmMain_Load_error:
 	''' <summary>
 	''' Returns True only when a workbook was created; after an error it returns False, the default.
 	''' </summary>
-	Public Function Excel_Init(ByRef io_fxlApp As Excel.Application, ByRef io_fxlBook As Excel.Workbook) As Boolean
+	Public Function Excel_Init(ByRef io_xlApp As Excel.Application, ByRef io_xlBook As Excel.Workbook) As Boolean
 
 		On Error GoTo Excel_Init_error
 
-		io_fxlApp = New Excel.Application
-		CultureInfoON(io_fxlApp)
+		io_xlApp = New Excel.Application
+		CultureInfoON(io_xlApp)
 		' The comparison with 12 parses the string in the current culture, so "14.0" becomes
 		' "14,0" there and reads as 14; version 12 itself gets no date format.
 		If NumberFormatInfo.CurrentInfo.NumberDecimalSeparator = "," Then
-			fsgXLVersion = Replace(io_fxlApp.Version, ".", ",")
+			fsgXLVersion = Replace(io_xlApp.Version, ".", ",")
 		Else
-			fsgXLVersion = io_fxlApp.Version
+			fsgXLVersion = io_xlApp.Version
 		End If
 		fbFormatExcelDates = fsgXLVersion > 12
 		If fsgXLVersion > 12 Then
-			fsgExcelDateFormat = ExcelDateTimeFormat(io_fxlApp)
+			fsgExcelDateFormat = ExcelDateTimeFormat(io_xlApp)
 		End If
 
-		If xlNewWorkbook(io_fxlApp, io_fxlBook, 1, Nothing, False) Then
+		If xlNewWorkbook(io_xlApp, io_xlBook, 1, Nothing, False) Then
 
-			io_fxlApp.Visible = False
-			io_fxlApp.ScreenUpdating = False
+			io_xlApp.Visible = False
+			io_xlApp.ScreenUpdating = False
 			Excel_Init = True
 		Else
 			Excel_Init = False

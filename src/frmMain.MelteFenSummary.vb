@@ -14,7 +14,7 @@ Partial Friend Class frmMain
     ''' maximum table. o_lTitleRow gets the first row of the block. i_flCurrRow is left past the
     ''' block: 18 rows on for a band block and 15 for the summary block.
     ''' </summary>
-    Public Sub MelteFenMods_SummarySheet(ByRef i_fxlApp As Excel.Application, ByRef i_fxlBook As Excel.Workbook, ByRef i_xlSheetSummary As Excel.Worksheet,
+    Public Sub MelteFenMods_SummarySheet(ByRef i_xlApp As Excel.Application, ByRef i_xlBook As Excel.Workbook, ByRef i_xlSheetSummary As Excel.Worksheet,
                                   ByVal i_iPosCount As Int16, ByVal i_sgMode As String, ByRef i_flCurrRow As Long, ByRef o_lTitleRow As Long)
         ' Any Excel error jumps to the handler. The block is then left half written, and
         ' i_flCurrRow stays wherever it had reached.
@@ -78,10 +78,10 @@ Partial Friend Class frmMain
                     .Interior.Pattern = Excel.XlPattern.xlPatternSolid
                 End With
                 'Store the First and Second Sheet of the workbook
-                sFirstSheetName = i_fxlBook.Worksheets(2).Name
+                sFirstSheetName = i_xlBook.Worksheets(2).Name
                 ' Sheets are taken by position: 2 for the front bands and 4 for the rear bands.
                 ' Reordering the workbook changes which statistics seed the bands.
-                sSecondSheetName = i_fxlBook.Worksheets(4).Name
+                sSecondSheetName = i_xlBook.Worksheets(4).Name
 
                 With .Range(.Cells(i_flCurrRow, 15), .Cells(i_flCurrRow + 1, 15))
                     ' POS1 names serve tyres 1 and 2, and POS3 names serve all later tyres.
@@ -117,7 +117,7 @@ Partial Friend Class frmMain
                     ' The rear formula is written only when both names exist on sheet 4. Otherwise
                     ' the initial cell stays empty, and the band column below, which refers to it,
                     ' starts at 0.
-                    If ExcelRangeExists(i_fxlBook.Worksheets(4), "AVERAGE_" & i_sgMode) AndAlso ExcelRangeExists(i_fxlBook.Worksheets(4), "STDEV_" & i_sgMode) Then
+                    If ExcelRangeExists(i_xlBook.Worksheets(4), "AVERAGE_" & i_sgMode) AndAlso ExcelRangeExists(i_xlBook.Worksheets(4), "STDEV_" & i_sgMode) Then
                         If i_sgMode = "PRESSURE" Then
                             .Cells(1, 1).Formula = "=IFERROR(('" & sSecondSheetName & "'!AVERAGE_" & i_sgMode & " - '" & sSecondSheetName & "'!STDEV_" & i_sgMode & "),0)"
                             .Cells(1, 1).NumberFormat = "0"
